@@ -551,12 +551,12 @@ SetupInfo:
 
             With frmMain
                 .ListEP.ListViewItemSorter = New ListViewItemComparer(1)
-                .ListEP.Sorting = SortOrder.None
+                .ListEP.Sorting = Windows.Forms.SortOrder.None
                 .ListEP.Sort()
                 .ListEP.Refresh()
 
                 .ListMS.ListViewItemSorter = New ListViewItemComparer(1)
-                .ListMS.Sorting = SortOrder.None
+                .ListMS.Sorting = Windows.Forms.SortOrder.None
                 .ListMS.Sort()
                 .ListMS.Refresh()
 

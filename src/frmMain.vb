@@ -182,11 +182,11 @@ Public Class frmMain
         ListEP.ListViewItemSorter = New ListViewItemComparer(1)
         ' Both lists use the same comparer on column index 1, so SQL and Exchange rows are ordered
         ' alike for side-by-side checking.
-        ListEP.Sorting = SortOrder.None
+        ListEP.Sorting = Windows.Forms.SortOrder.None
         ListEP.Sort()
 
         ListMS.ListViewItemSorter = New ListViewItemComparer(1)
-        ListMS.Sorting = SortOrder.None
+        ListMS.Sorting = Windows.Forms.SortOrder.None
         ListMS.Sort()
 
         Me.Cursor = Cursors.Default
@@ -363,11 +363,11 @@ Public Class frmMain
 
         ' Sort by category
         ListEP.ListViewItemSorter = New ListViewItemComparer(1)
-        ListEP.Sorting = SortOrder.None
+        ListEP.Sorting = Windows.Forms.SortOrder.None
         ListEP.Sort()
 
         ListMS.ListViewItemSorter = New ListViewItemComparer(1)
-        ListMS.Sorting = SortOrder.None
+        ListMS.Sorting = Windows.Forms.SortOrder.None
         ListMS.Sort()
 
         Me.Cursor = Cursors.Default
