@@ -671,6 +671,9 @@ SkipPost1:
 
     Catch ex As Exception
 
+    Finally
+      myReader.Close()
+      myConn.Close()
     End Try
     Return RC
 
