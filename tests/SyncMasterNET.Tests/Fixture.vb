@@ -177,14 +177,11 @@ Module Fixture
         End If
     End Sub
 
-    Public Function KörBarn(ByVal Läge As String, ByVal NoTab As Integer) As String
+    Public Sub KörBarn(ByVal Läge As String, ByVal NoTab As Integer)
         Dim Info As New ProcessStartInfo("mono", """" & Assembly.GetExecutingAssembly().Location & """ " & Port & " child " & Läge & " " & NoTab)
         Info.UseShellExecute = False
-        Info.RedirectStandardOutput = True
         Using p = Process.Start(Info)
-            Dim Ut = p.StandardOutput.ReadToEnd()
-            p.WaitForExit()
-            Return Ut
+            If Not p.WaitForExit(180000) Then p.Kill()
         End Using
-    End Function
+    End Sub
 End Module
