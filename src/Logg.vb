@@ -34,29 +34,29 @@ Module Logg
         End If
     End Sub
 
-    Private Function LästaRader() As String()
-        If Not File.Exists(StatusFil("loglast.txt")) Then Return New String() {}
-        Return File.ReadAllLines(StatusFil("loglast.txt")).Where(Function(r) Len(r) > 0).ToArray()
+    Private Function Rader(ByVal Filnamn As String) As String()
+        If Not File.Exists(Filnamn) Then Return New String() {}
+        Return File.ReadAllLines(Filnamn).Where(Function(r) Len(r) > 0).ToArray()
     End Function
 
     ''' <summary>
     ''' True when the last line of the file is COMPLETED; otherwise LastUserSync gets that line.
     ''' </summary>
     Public Function KörningKlar(ByVal Filnamn As String, ByRef LastUserSync As String) As Boolean
-        Dim Rader() As String = File.ReadAllLines(Filnamn).Where(Function(r) Len(r) > 0).ToArray()
-        If Rader.Length > 0 AndAlso Rader(Rader.Length - 1) = "COMPLETED" Then Return True
-        If Rader.Length > 0 Then LastUserSync = Rader(Rader.Length - 1)
+        Dim Sista As String = Rader(Filnamn).LastOrDefault()
+        If Sista = "COMPLETED" Then Return True
+        If Sista IsNot Nothing Then LastUserSync = Sista
         Return False
     End Function
 
     Public Function AntalSynkade() As Integer
-        Return LästaRader().Count(Function(r) r <> "COMPLETED")
+        Return Rader(StatusFil("loglast.txt")).Count(Function(r) r <> "COMPLETED")
     End Function
 
     Public Function HämtaStarttid() As Date
-        Dim Rader() As String = LästaRader()
-        If Rader.Length = 0 OrElse Rader(0) = "COMPLETED" Then Return LogStart
-        Return CDate(Split(Rader(0), ";")(1))
+        Dim Första As String = Rader(StatusFil("loglast.txt")).FirstOrDefault()
+        If Första Is Nothing OrElse Första = "COMPLETED" Then Return LogStart
+        Return CDate(Split(Första, ";")(1))
     End Function
 
     Public Sub LogAll(ByVal Start As Date, ByVal Slut As Date, ByVal Synkade As Integer, ByVal Status As String, ByVal Fel As Integer, ByVal Kalendrar As Integer)
