@@ -918,7 +918,7 @@ Module modSynka
             myConn.Close()
         End Try
 
-        If ListaKopplade.Count > 0 Then
+        If ListaKopplade IsNot Nothing AndAlso ListaKopplade.Count > 0 Then
             ' Kontrollera om det finns saknad entryID i kopplade tabeller
             For rad = 0 To ListaKopplade.Count - 1
                 mainTable = ListaKopplade(rad)

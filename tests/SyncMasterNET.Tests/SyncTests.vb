@@ -2,6 +2,7 @@
 ''' Jobs 3 and 7: the unattended sync of every calendar (steps 1 to 5), its resume after a broken
 ''' run, the licence's calendar limit, and START SYNC for one user. Each run is a child process.
 ''' ANNA's calendar holds the cases, BO has no mailbox (Felkod 6), CARL an empty one (Felkod 8).
+''' JONAS is in a second database, TOM, whose Kopplade table is empty.
 ''' </summary>
 Module SyncTests
     Private Data As String
@@ -20,13 +21,15 @@ Module SyncTests
 
     Public Sub NewSqlRowBecomesAppointment()
         Data = Ini()
-        Inställningar(0, Db)
+        Inställningar(0, Db, "TOM")
         Planering(Db, "ANNA", "BO", "CARL", "GRUPP", "PROJ")
         Användare(Db, 1, "ANNA", A)
         Användare(Db, 2, "BO", "bo@example.com")
         Användare(Db, 3, "CARL", "carl@example.com")
         Sql(Db, "INSERT INTO [Kopplade] ([TabellID]) VALUES ('GRUPP')")
         Sql(Db, "INSERT INTO [Kopplade] ([TabellID]) VALUES ('PROJ')")
+        Planering("TOM", "JONAS")
+        Användare("TOM", 1, "JONAS", "jonas@example.com")
         Sql(Db, "INSERT INTO [tblUppdrag] ([PostID],[UppdragTxt],[Tabell],[ProjektID],[ProjektPL]) VALUES (10, 'P100 Nybygge', 'PROJ', 'P100', 0)")
         Bokning(Db, "ANNA", 1, "Ny i SQL", T.AddDays(1).AddHours(9), T.AddDays(1).AddHours(10.5))
         Bokning(Db, "ANNA", 2, "Ändrad i SQL", T.AddDays(2).AddHours(8), T.AddDays(2).AddHours(9), HexId(A, "a2"), Now.AddHours(-1))
@@ -45,6 +48,7 @@ Module SyncTests
                  Möte("a6", "Projektmöte", T.AddDays(9).AddHours(13), T.AddDays(9).AddHours(15), Now.AddHours(-1), Plats:="P100"),
                  Möte("a7", "Raderad i SQL", T.AddDays(6), T.AddDays(7), Now.AddDays(-1), Heldag:=True))
         Brevlåda("carl@example.com", SyncUser)
+        Brevlåda("jonas@example.com", SyncUser, Möte("j1", "Ny hos Jonas", T.AddDays(2).AddHours(13), T.AddDays(2).AddHours(14), Now.AddHours(-1)))
         Brevlåda(SyncUser, SyncUser)
         KörBarn("synk", 10)
 
@@ -69,6 +73,7 @@ Module SyncTests
         Lika("P100 Nybygge", Möten("Projektmöte")(0).Element("Location").Value, "the appointment names the project")
         Lika(T.AddDays(9), Sql(Db, "SELECT [Startdatum] FROM [tblUppdrag] WHERE [PostID]=10"), "project start from its bookings")
         Lika(Nothing, Sql(Db, "SELECT [PostID] FROM [ANNA] WHERE [Text]='Projektmöte'"), "not also in the resource's table")
+        Lika(HexId("jonas@example.com", "j1"), Sql("TOM", "SELECT [EntryID] FROM [JONAS] WHERE [Text]='Ny hos Jonas'"), "a database with no linked tables")
     End Sub
 
     Public Sub NewerSideWinsBothWays()
@@ -101,11 +106,12 @@ Module SyncTests
         Kontroll(Sista(0).StartsWith("ANNA;") And Sista(0).EndsWith(";0;1"), "ANNA synced: " & Sista(0))
         Kontroll(Sista.Any(Function(r) r.StartsWith("BO;") And r.EndsWith(";6;2")), "no mailbox is Felkod 6")
         Kontroll(Sista.Any(Function(r) r.StartsWith("CARL;") And r.EndsWith(";8;3")), "an empty mailbox twice is Felkod 8")
+        Kontroll(Sista.Any(Function(r) r.StartsWith("JONAS;") And r.EndsWith(";0;1")), "JONAS synced in the second database")
         Lika("COMPLETED", Sista.Last(), "a whole run ends COMPLETED")
         Dim Logg = Status(Data, "logsynk.txt")
         Kontroll(Logg.Contains("ADD New in EP") And Logg.Contains("MOD Sync SQL -> Outlook") And Logg.Contains("MOD Sync Outlook -> SQL"), "run log")
         Kontroll(Logg.Contains("ERR Error=6") And Logg.Contains("ERR Error=8"), "errors logged")
-        Kontroll(Status(Data, "logall.txt").Contains(";3" & vbCrLf), "summary with three calendars")
+        Kontroll(Status(Data, "logall.txt").Contains(";4" & vbCrLf), "summary with four calendars")
     End Sub
 
     Public Sub BrokenRunResumesAfterLastUserAndCompletedStartsOver()
