@@ -25,8 +25,8 @@ Module Program
     Private serverURI As New System.Uri("https://outlook.office365.com/ews/exchange.asmx")
     ''' <summary>
     ''' Written by every login function and read by the connection loops to decide whether a token
-    ''' exists; nothing in this module resets it to Nothing, so once a token is acquired the field
-    ''' stays set.
+    ''' exists; each connection routine resets it to Nothing before its loop, so only a token from
+    ''' that connection ends the loop.
     ''' </summary>
     Private authResult As AuthenticationResult = Nothing
     Public pca As IPublicClientApplication
@@ -66,11 +66,14 @@ Module Program
                     ' On a renewal the existing pca and its token cache are kept, so the silent
                     ' attempt can reuse the cached account; otherwise a fresh client is built.
                     If Not Global1.RenewToken Then InitializeAuth()
+                    authResult = Nothing
                     Do
                         ' Each pass tries silent acquisition, then username/password if that
                         ' attempt flagged failure, and checks the shared authResult afterwards.
-                        LoginAsync() 'First login
-                        If Noresult Then Login2Async() 'Second log in in case of LoginAsync() fail
+                        ' Each attempt runs on the thread pool and is waited for before the flag
+                        ' is read.
+                        System.Threading.Tasks.Task.Run(Function() LoginAsync()).Wait() 'First login
+                        If Noresult Then System.Threading.Tasks.Task.Run(Function() Login2Async()).Wait() 'Second log in in case of LoginAsync() fail
                         ' Success is detected only through the shared field, not through the
                         ' functions' return values.
                         If authResult Is Nothing = False Then skip = True
@@ -115,26 +118,28 @@ Module Program
 
     ''' <summary>
     ''' Unlike ExchangeServerConnection, this always rebuilds the client, falls back to an
-    ''' interactive sign-in, counts passes in Global1.cnt and keeps looping with no attempt limit
-    ''' until a token appears.
+    ''' interactive sign-in and counts passes in Global1.cnt. It loops until a token appears or an
+    ''' attempt fails; a failure is logged and passed on to the caller.
     ''' </summary>
     Public Sub ExchangeServerConnectionTest()
         Dim skip As Boolean = False
         Select Case Global1.Settings.TypAuth
             Case 0 'Modern Authentication (OAuth 2.0)
                 InitializeAuth()
+                authResult = Nothing
                 Try
                     Do
                         Global1.cnt = Global1.cnt + 1
-                        LoginAsyncTest()
+                        System.Threading.Tasks.Task.Run(Function() LoginAsyncTest()).Wait()
                         If authResult Is Nothing = False Then skip = True
                         Thread.Sleep(2000)
-                    Loop While Not skip
+                    Loop While Not (skip Or Noresult)
                     exch.Url = New System.Uri("https://outlook.office365.com/EWS/Exchange.asmx")
                     exch.UseDefaultCredentials = True
                     exch.Credentials = New OAuthCredentials(authResult.AccessToken)
                 Catch ex As Exception
                     Logg.LogERR($"Error={ex.HResult}", ex.Message, "Login Modern auth")
+                    Throw
                 End Try
             Case 1 'Basic Authentication (Legacy)
                 Try

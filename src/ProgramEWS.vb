@@ -52,8 +52,8 @@ Module ProgramEWS
             ' the end shows only the rows actually listed.
             NoItems = fiResults.Items.Count
             ' A second batch request adds TextBody, which the find call's property set leaves out.
-            ' Column 8 reads the body from this load.
-            exch.LoadPropertiesForItems(fiResults.Items, New PropertySet(ItemSchema.Id, ItemSchema.Subject, AppointmentSchema.Start, AppointmentSchema.End, AppointmentSchema.IsAllDayEvent, AppointmentSchema.Location, AppointmentSchema.IsRecurring, ItemSchema.Categories, AppointmentSchema.LegacyFreeBusyStatus, ItemSchema.Sensitivity, ItemSchema.LastModifiedTime, ItemSchema.TextBody))
+            ' Column 8 reads the body from this load. An empty window has nothing to load.
+            If NoItems > 0 Then exch.LoadPropertiesForItems(fiResults.Items, New PropertySet(ItemSchema.Id, ItemSchema.Subject, AppointmentSchema.Start, AppointmentSchema.End, AppointmentSchema.IsAllDayEvent, AppointmentSchema.Location, AppointmentSchema.IsRecurring, ItemSchema.Categories, AppointmentSchema.LegacyFreeBusyStatus, ItemSchema.Sensitivity, ItemSchema.LastModifiedTime, ItemSchema.TextBody))
             For i = 0 To NoItems - 1
                 Try
 
@@ -195,6 +195,7 @@ Module ProgramEWS
             lvItem = Nothing
             olViews = Nothing
         Catch ex As ServiceResponseException
+            frmMain.ListMS.EndUpdate()
             If ex.ErrorCode = 304 Then
                 LogERR("Error " & CStr(ex.HResult), ex.Message, "ReadAppointment")
                 Felkod = 6
@@ -207,6 +208,7 @@ Module ProgramEWS
                 End If
             End If
         Catch ex As Exception
+            frmMain.ListMS.EndUpdate()
             ' Uses the same classification as the inner handler. A 401 message triggers
             ' RefreshToken without logging, and every branch ends with AvbrytSynk set.
             If ex.HResult = &H80131500 Then
@@ -350,6 +352,7 @@ Module ProgramEWS
             frmMain.LblCntExchange.Refresh()
 
         Catch ex As Exception
+            frmMain.ListMS.EndUpdate()
             LogERR("Error=" & CStr(ex.HResult), ex.Message, "ReadAppointment")
             AvbrytSynk = True
         End Try
@@ -511,7 +514,7 @@ Module ProgramEWS
             view.Traversal = ItemTraversal.Shallow
             view.PropertySet = New PropertySet(ItemSchema.Id, ItemSchema.ParentFolderId, ItemSchema.Subject)
             Dim findResults As FindItemsResults(Of Item) = exch.FindItems(WellKnownFolderName.DeletedItems, view)
-            Dim item As Item = findResults.First()
+            Dim item As Item = findResults.FirstOrDefault()
             ' cntDEL is counted only after the delete and the Deleted Items lookup both succeed.
             cntDEL += 1
             view = Nothing

@@ -149,7 +149,7 @@ Module ProgramSQL
           ' Ledig, 15 Dokref, 16 Larmkl, 17 Planned, 18 PlanModify, 19 resources, 20 LåsDatum. In
           ' this pass Resurser is always empty. Column 6 is read back below to set the icon, so
           ' the linked-table row must keep the same order.
-          frmMain.ListEP.Items.Add(New ListViewItem(New String() {"", DatumUpp1, DatumUpp2, Startkl, slutkl, myReader("Text"), myReader("Deleted"), myReader("EntryID") & "", Format(CTime, "yyyy-MM-dd HH:mm:ss"), myReader("PostID"), gsSynka.TabellID & "", myReader("Anteckning") & "", myReader("Uppref"), myReader("Filter"), myReader("Ledig"), myReader("Dokref") & "", myReader("Larmkl"), myReader("Planned"), myReader("PlanModify") & "", Resurser, myReader("LåsDatum")}))
+          frmMain.ListEP.Items.Add(New ListViewItem(New String() {"", DatumUpp1, DatumUpp2, Startkl, slutkl, myReader("Text"), If(IsDBNull(myReader("Deleted")), False, myReader("Deleted")), myReader("EntryID") & "", Format(CTime, "yyyy-MM-dd HH:mm:ss"), myReader("PostID"), gsSynka.TabellID & "", myReader("Anteckning") & "", myReader("Uppref"), myReader("Filter"), myReader("Ledig"), myReader("Dokref") & "", myReader("Larmkl"), myReader("Planned"), myReader("PlanModify") & "", Resurser, myReader("LåsDatum")}))
 
         End If
 SkipPost:
@@ -257,7 +257,7 @@ SkipPost:
             ' A row that is not deleted in the linked table is still listed as deleted when its
             ' EntryID contains this calendar's id but its Resurser does not. Both checks are
             ' case-sensitive substring searches.
-            Deleted = myReader("Deleted")
+            If IsDBNull(myReader("Deleted")) Then Deleted = False Else Deleted = myReader("Deleted")
             p = Resurser.IndexOf(gsSynka.TabellID)
             p1 = GID.IndexOf(gsSynka.TabellID)
             If Deleted = False And p = -1 And p1 > -1 Then
@@ -367,7 +367,7 @@ SkipPost1:
     Catch ex As SqlException
       LogERR("Error=" & ex.HResult, ex.Message, "HämtaProjektnamn")
     Finally
-      myReader2.Close()
+      If myReader2 IsNot Nothing Then myReader2.Close()
       myConn2.Close()
     End Try
     Return ProjNamn
@@ -404,7 +404,7 @@ SkipPost1:
     Catch ex As Exception
       LogERR("Error=" & ex.HResult, ex.Message, "HämtaProjektDesc")
     Finally
-      myReader2.Close()
+      If myReader2 IsNot Nothing Then myReader2.Close()
       myConn2.Close()
     End Try
     Return ProjDesc
@@ -439,7 +439,7 @@ SkipPost1:
     Catch ex As Exception
       LogERR("Error=" & ex.HResult, ex.Message, "ProjektStatusOffert")
     Finally
-      myReader2.Close()
+      If myReader2 IsNot Nothing Then myReader2.Close()
       myConn2.Close()
     End Try
     Return Offert
@@ -476,7 +476,7 @@ SkipPost1:
     Catch ex As IOException
       LogERR("Error=" & ex.HResult, ex.Message, "HämtaProjektID")
     Finally
-      myReader2.Close()
+      If myReader2 IsNot Nothing Then myReader2.Close()
       myConn2.Close()
     End Try
     Return Projid
@@ -530,7 +530,7 @@ SkipPost1:
     Catch ex As Exception
       LogERR("Error=" & ex.HResult, ex.Message, "HämtaProjektPL")
     Finally
-      myReader2.Close()
+      If myReader2 IsNot Nothing Then myReader2.Close()
       myConn2.Close()
     End Try
     Return PL
@@ -646,7 +646,7 @@ SkipPost1:
   ''' Looks up a non-deleted project whose UppdragTxt begins with the trimmed number followed by a
   ''' space. For example, "1234" matches "1234 Office move" but not "12345 Other". On a match,
   ''' Projektnummer is replaced by the full UppdragTxt and TabellUpp by its table, and the PostID is
-  ''' returned. With no match, 0 is returned. Exceptions are caught without logging.
+  ''' returned. With no match, 0 is returned. Exceptions are logged and end the lookup.
   ''' </summary>
   Public Function SökProjektnamn(ByRef Projektnummer As String, ByRef TabellUpp As String) As Integer
 
@@ -670,7 +670,7 @@ SkipPost1:
       End While
 
     Catch ex As Exception
-
+      LogERR("Error=" & ex.HResult, ex.Message, "SökProjektnamn")
     Finally
       myReader.Close()
       myConn.Close()
@@ -724,7 +724,7 @@ SkipPost1:
     Catch ex As SqlException
       LogERR("Error=" & ex.HResult, ex.Message, "Kundinfo")
     Finally
-      myReader2.Close()
+      If myReader2 IsNot Nothing Then myReader2.Close()
       myConn2.Close()
     End Try
 
@@ -858,7 +858,7 @@ SkipPost1:
         Person.DebTid = .Item("DebTid")
         Person.Duration = .Item("Duration")
         Person.Planned = .Item("Planned")
-        Person.Deleted = .Item("Deleted")
+        If IsDBNull(.Item("Deleted")) Then Person.Deleted = False Else Person.Deleted = .Item("Deleted")
         Person.Resurser = .Item("Resurser") & ""
 
         ' Created and LastModified are read only when their matching timestamp is set; otherwise
@@ -967,6 +967,7 @@ SkipPost1:
     Person.Tabell = Nothing
     Person.Post = 0
     Person.Resurser = Nothing
+    Person.Plats = Nothing
 
     Person.Prioritet = 5
     Person.Repetera = 0
@@ -1113,6 +1114,10 @@ SkipPost1:
           Case 207    'Invalid Column name
             myCmd.CommandText = "ALTER TABLE [tblSetup] ADD [" & Fält & "] SMALLINT NULL"
             myCmd.ExecuteNonQuery()
+            If Fält = "HelaDagen" Then
+              myCmd.CommandText = "UPDATE [tblSetup] SET [HelaDagen]=1"
+              myCmd.ExecuteNonQuery()
+            End If
           Case Else
             LogERR("Error=" & ex.HResult, ex.Message, "HämtaSetup16")
         End Select
@@ -1135,6 +1140,9 @@ SkipPost1:
       Else
         LogERR("Error=" & ex.HResult, ex.Message, "HämtaSetup16")
       End If
+    Finally
+      If myReader2 IsNot Nothing Then myReader2.Close()
+      myConn.Close()
     End Try
     Return Setup
   End Function

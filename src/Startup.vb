@@ -186,6 +186,9 @@ Module Startup
             ConnEP.Close()
         Catch ex As Exception
             LogERR("Error=" & ex.HResult, ex.Message, "LoadEPSettings")
+        Finally
+            If RsSetup IsNot Nothing Then RsSetup.Close()
+            If ConnEP IsNot Nothing Then ConnEP.Close()
         End Try
 
     End Sub
@@ -257,6 +260,7 @@ Module Startup
             LogERR("Error=" & ex.HResult, ex.Message, "LoadSettingsMDB")
             If ex.HResult = -2146233080 Then ' Option saknas
                 AdoReader.Close()
+                AdoConnection.Close()
 
                 AdoConnection = New OleDbConnection
                 AdoConnection.ConnectionString = "Provider=" & gsDBConn.Provider2 & ";Data Source=" & gsPathDB & "\Tidplan.mdb"
@@ -267,6 +271,7 @@ Module Startup
                     AdoCommand = New OleDbCommand(SQL, AdoConnection)
                     AdoCommand.ExecuteNonQuery()
                 End If
+                AdoConnection.Close()
 
             End If
 

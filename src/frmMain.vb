@@ -337,17 +337,22 @@ Public Class frmMain
         ' Connect to Exchange-server
         Try
 
-            ' Failures are logged and not rethrown, so reading appointments still follows.
+            ' A failed connection ends the test here, so nothing is reported as connected and
+            ' no appointments are read with an earlier connection.
             ExchangeServerConnectionTest()
             VisaResultat = True
 
         Catch e2 As SqlException
 
             Logg.LogERR("Error=" & e2.HResult, e2.Message, "Test data Exchange")
+            Me.Cursor = Cursors.Default
+            Exit Sub
 
         Catch e2 As Exception
 
             Logg.LogERR("Error=" & e2.HResult, e2.Message, "Test data Exchange")
+            Me.Cursor = Cursors.Default
+            Exit Sub
 
         End Try
 
@@ -390,14 +395,21 @@ Public Class frmMain
         Dim Listindex As Integer
         Dim j As Integer
 
-        ' Indexed by the integer value of the ReadItems, EditItems and DeleteItems settings read
-        ' below; the text at each index is what gets shown.
+        ' Indexed by the integer value of the ReadItems setting read below; the text at each
+        ' index is what gets shown.
         Dim RetMembs(3) As String
 
         RetMembs(0) = "None"
         RetMembs(1) = "TimeOnly"
-        RetMembs(2) = "All"
+        RetMembs(2) = "TimeAndSubjectAndLocation"
         RetMembs(3) = "Details"
+
+        ' Indexed by the integer value of the EditItems and DeleteItems settings.
+        Dim RetScope(2) As String
+
+        RetScope(0) = "None"
+        RetScope(1) = "Owned"
+        RetScope(2) = "All"
 
         ' Indexed by the numeric PermissionLevel value, so the order must follow that enum from 0
         ' None up to 11 Custom.
@@ -458,19 +470,19 @@ Public Class frmMain
 
                             n = j
 
-                            ' With no alias set, UserSynk is sought, otherwise AliasSynk; only the
-                            ' setting is lower-cased, so the stored address must be lower case to
-                            ' match.
+                            ' With no alias set, UserSynk is sought, otherwise AliasSynk; both
+                            ' sides are lower-cased, so the case of the stored address does not
+                            ' matter.
                             If Settings.AliasSynk.Length = 0 Then
 
-                                If Settings.UserSynk.ToLower <> folder__1.Permissions.ToArray(n).UserId.PrimarySmtpAddress Then Continue For
+                                If Settings.UserSynk.ToLower <> LCase(folder__1.Permissions.ToArray(n).UserId.PrimarySmtpAddress) Then Continue For
 
                                 bFound = True
                                 Exit For
 
                             Else
 
-                                If Settings.AliasSynk.ToLower = folder__1.Permissions.ToArray(n).UserId.PrimarySmtpAddress Then
+                                If Settings.AliasSynk.ToLower = LCase(folder__1.Permissions.ToArray(n).UserId.PrimarySmtpAddress) Then
                                     bFound = True
                                     Exit For
                                 End If
@@ -479,13 +491,12 @@ Public Class frmMain
 
                         Next
 
-                        ' n still holds the last index tried, so on no match the logged level is
-                        ' that of the last entry; with no entries at all ToArray(0) throws and the
-                        ' catch logs it.
+                        ' On a match n is the matched entry; with no match the sync account has
+                        ' no permission on the calendar, which is logged as None.
                         If bFound Then
                             LogUsers(gsSynka.ExchangeID, folder__1.Permissions.ToArray(n).UserId.PrimarySmtpAddress, RetPermission(folder__1.Permissions.ToArray(n).PermissionLevel))
                         Else
-                            LogUsers(gsSynka.ExchangeID, "This Calendar is not shared", RetPermission(folder__1.Permissions.ToArray(n).PermissionLevel))
+                            LogUsers(gsSynka.ExchangeID, "This Calendar is not shared", RetPermission(0))
                         End If
 
                     Catch ex As Exception
@@ -525,12 +536,12 @@ Public Class frmMain
                     ' Same match rule as the all-calendars loop: UserSynk when no alias is set,
                     ' otherwise AliasSynk.
                     If Settings.AliasSynk.Length = 0 Then
-                        If Settings.UserSynk.ToLower <> folder__1.Permissions.ToArray(n).UserId.PrimarySmtpAddress Then Continue For
+                        If Settings.UserSynk.ToLower <> LCase(folder__1.Permissions.ToArray(n).UserId.PrimarySmtpAddress) Then Continue For
                         bFound = True
                         Exit For
                     End If
 
-                    If Settings.AliasSynk.ToLower = folder__1.Permissions.ToArray(n).UserId.PrimarySmtpAddress Then
+                    If Settings.AliasSynk.ToLower = LCase(folder__1.Permissions.ToArray(n).UserId.PrimarySmtpAddress) Then
                         bFound = True
                         Exit For
                     End If
@@ -545,15 +556,15 @@ Public Class frmMain
                     str = "UserID: " + folder__1.Permissions.ToArray(n).UserId.PrimarySmtpAddress + vbNewLine
                     str = str + "Permission: " + RetPermission(CInt(folder__1.Permissions.ToArray(n).PermissionLevel)) + vbNewLine
                     str = str + "ReadItems: " + RetMembs(CInt(folder__1.Permissions.ToArray(n).ReadItems)) + vbNewLine
-                    str = str + "EditItems: " + RetMembs(CInt(folder__1.Permissions.ToArray(n).EditItems)) + vbNewLine
-                    str = str + "DeleteItems: " + RetMembs(CInt(folder__1.Permissions.ToArray(n).DeleteItems)) + vbNewLine
+                    str = str + "EditItems: " + RetScope(CInt(folder__1.Permissions.ToArray(n).EditItems)) + vbNewLine
+                    str = str + "DeleteItems: " + RetScope(CInt(folder__1.Permissions.ToArray(n).DeleteItems)) + vbNewLine
                     str = str + "CanCreateItems: " & folder__1.Permissions.ToArray(n).CanCreateItems & vbNewLine
                     str = str + vbNewLine
 
                 Else
 
                     str = "No shared Calendar found with UserID " + vbNewLine
-                    str = str + Settings.AliasSynk
+                    str = str + If(Settings.AliasSynk.Length = 0, Settings.UserSynk, Settings.AliasSynk)
 
                 End If
 

@@ -605,15 +605,18 @@ Module modSynka
                 End If
             Next
         Catch ex As Exception
-            ' Only exceptions with this HResult are looked at. Every other failure ends the loop
-            ' without a log entry, and AvbrytSynk is not set here.
+            ' A message containing "401" with this HResult refreshes the token; every other failure
+            ' is logged. Either way the loop ends and AvbrytSynk is set.
             If ex.HResult = -2146233088 Then ' Token är slut och förnyas
                 If ex.Message.IndexOf("401") > -1 Then
                     RefreshToken()
                 Else
                     LogERR("Error=" & ex.HResult, ex.Message, "JämförOutlook_EP")
                 End If
+            Else
+                LogERR("Error=" & ex.HResult, ex.Message, "JämförOutlook_EP")
             End If
+            AvbrytSynk = True
         End Try
     End Sub
 
@@ -643,7 +646,8 @@ Module modSynka
 
     ''' <summary>
     ''' Returns True when the EP row and the Outlook row differ in any compared field: text, start
-    ''' and end dates, packed times, note, project reference, filter and free-time flag.
+    ''' and end dates, packed times, note, project reference, filter and free-time flag. With
+    ''' Settings.DataToNote, Person is loaded with the EP row to build its note.
     ''' JämförEP_Outlook calls it only when the stamps differ by more than two seconds, and it
     ''' treats False as nothing to sync.
     ''' </summary>
@@ -729,8 +733,13 @@ Module modSynka
             End If
         End With
 
-        ' The note compared against Outlook's note is the text ProgramEWS.SkrivDataToNote returns.
-        Anteckning = ProgramEWS.SkrivDataToNote()
+        ' The note compared against Outlook's note is the one a SQL -> Outlook write sends: the
+        ' row's own note, or with Settings.DataToNote the text SkrivDataToNote builds from the row.
+        Anteckning = EP_PostInfo.Anteckning
+        If Settings.DataToNote Then
+            HämtaPost(frmMain.ListEP.Items(RadEP).SubItems(10).Text, CInt(frmMain.ListEP.Items(RadEP).SubItems(9).Text))
+            Anteckning = ProgramEWS.SkrivDataToNote()
+        End If
 
         If EP_PostInfo.Text <> MS_PostInfo.Text Then ändrad = True
         If EP_PostInfo.StartDatum <> MS_PostInfo.StartDatum Then ändrad = True
@@ -1432,7 +1441,11 @@ Module modSynka
             .Add("@Signatur", SqlDbType.VarChar, 8).Value = DBNull.Value
             .Add("@Beställtav", SqlDbType.VarChar, 60).Value = DBNull.Value
             .Add("@Deleted", SqlDbType.Bit).Value = False
-            .Add("@Plats", SqlDbType.VarChar, 60).Value = DBNull.Value
+            If Len(Person.Plats) > 0 Then
+                .Add("@Plats", SqlDbType.VarChar, 60).Value = Person.Plats
+            Else
+                .Add("@Plats", SqlDbType.VarChar, 60).Value = DBNull.Value
+            End If
             .Add("@Arbetsorder", SqlDbType.VarChar, 15).Value = DBNull.Value
             .Add("@Extsystem", SqlDbType.VarChar, 3).Value = DBNull.Value
             .Add("@Ordernr", SqlDbType.VarChar, 20).Value = DBNull.Value

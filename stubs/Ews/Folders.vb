@@ -69,7 +69,8 @@ Public Class UserId
     End Sub
 End Class
 
-' ReadItems, EditItems, DeleteItems: 0 None, 1 TimeOnly, 2 All, 3 Details.
+' ReadItems: 0 None, 1 TimeOnly, 2 TimeAndSubjectAndLocation, 3 FullDetails. EditItems, DeleteItems:
+' 0 None, 1 Owned, 2 All.
 Public Class FolderPermission
     Public ReadOnly Property UserId As UserId
     Public ReadOnly Property PermissionLevel As FolderPermissionLevel

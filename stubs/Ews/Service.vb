@@ -44,8 +44,10 @@ Public Class ExchangeService
         Return Folder.Bind(Me, New FolderId(folderName, own), New PropertySet()).FindItems(Nothing, view)
     End Function
 
+    ' A batch load needs at least one item, as a batch request to the server does.
     Public Sub LoadPropertiesForItems(items As IEnumerable(Of Item), propertySet As PropertySet)
         Check()
+        If Not items.Any() Then Throw New ArgumentException("The collection is empty.", "items")
         For Each i In items
             i.Fetch(propertySet)
         Next

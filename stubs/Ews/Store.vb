@@ -14,7 +14,8 @@
 '       User: the SMTP address PrimarySmtpAddress gives back, as written. Level: a name
 '       (None, Owner, PublishingEditor, Editor, PublishingAuthor, Author, NoneditingAuthor,
 '       Reviewer, Contributor, FreeBusyTimeOnly, FreeBusyTimeAndSubjectAndLocation, Custom) or
-'       its number 0..11. ReadItems/EditItems/DeleteItems: 0 None, 1 TimeOnly, 2 All, 3 Details.
+'       its number 0..11. ReadItems: 0 None, 1 TimeOnly, 2 TimeAndSubjectAndLocation, 3 FullDetails.
+'       EditItems/DeleteItems: 0 None, 1 Owned, 2 All.
 '     <Appointment Id="a1">                      Id: unique within the file, required
 '       <Subject>Text</Subject>                  [none: Subject is Nothing]
 '       <Start>2025-03-10T08:00:00</Start>       local time, yyyy-MM-ddTHH:mm:ss

@@ -6,11 +6,12 @@ Module RuleTests
     Public Sub CompareAllFieldsFindsWhatDiffers()
         InitieraPerson()
         NamnKategori = {"", "Service"}
-        ' EP columns 1-5 and 11-14; Outlook 1-4 and 8-11. The note compared is SkrivDataToNote's.
+        ' EP columns 1-5 and 11-14; Outlook 1-4 and 8-11. Without DataToNote the row's own note is
+        ' compared.
         Frm.ListEP.Items.Clear()
-        Frm.ListEP.Items.Add(New ListViewItem({"", "2026-05-04", "2026-05-04", "0", "0", "Möte", "False", "X", "", "1", "ANNA", "", "0", "1", "0"}))
+        Frm.ListEP.Items.Add(New ListViewItem({"", "2026-05-04", "2026-05-04", "0", "0", "Möte", "False", "X", "", "1", "ANNA", "Ring kunden", "0", "1", "0"}))
         Frm.ListMS.Items.Clear()
-        Frm.ListMS.Items.Add(New ListViewItem({"", "2026-05-04", "2026-05-05", "True", "Möte", "", "X", "", SkrivDataToNote(), "", "Service", "2"}))
+        Frm.ListMS.Items.Add(New ListViewItem({"", "2026-05-04", "2026-05-05", "True", "Möte", "", "X", "", "Ring kunden", "", "Service", "2"}))
         Kontroll(Not CompareAllFields(0, 0), "an all-day event ends the next midnight: nothing differs")
         Frm.ListMS.Items(0).SubItems(11).Text = "3"
         Kontroll(CompareAllFields(0, 0), "out of office differs from a row that is not free")

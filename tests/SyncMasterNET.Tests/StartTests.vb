@@ -40,5 +40,7 @@ Module StartTests
         Lika(32, Settings.ArbTidSlut, "ArbTidSlut from tblSetup")
         Lika(0, Settings.ArbTidStart, "a column that tblSetup lacks reads as 0")
         Kontroll(IsDBNull(Sql("INST", "SELECT [ArbTidStart] FROM [tblSetup]")), "HämtaSetup16 added the missing column")
+        HämtaSetup16("HelaDagen")
+        Lika(1, Sql("INST", "SELECT [HelaDagen] FROM [tblSetup]"), "a missing HelaDagen is added and set")
     End Sub
 End Module

@@ -70,6 +70,7 @@ Module SyncTests
         Lika(";ANNA:" & HexId(A, "a6") & ";", Fält(Db, "PROJ", Proj, "EntryID"), "this resource's EntryID pair")
         Lika(10, Fält(Db, "PROJ", Proj, "Uppref"), "the project")
         Lika(120, Fält(Db, "PROJ", Proj, "Duration"), "13:00 to 15:00 on one day")
+        Lika("P100 Nybygge", Fält(Db, "PROJ", Proj, "Plats"), "the location")
         Lika("P100 Nybygge", Möten("Projektmöte")(0).Element("Location").Value, "the appointment names the project")
         Lika(T.AddDays(9), Sql(Db, "SELECT [Startdatum] FROM [tblUppdrag] WHERE [PostID]=10"), "project start from its bookings")
         Lika(Nothing, Sql(Db, "SELECT [PostID] FROM [ANNA] WHERE [Text]='Projektmöte'"), "not also in the resource's table")
