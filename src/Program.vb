@@ -7,15 +7,10 @@ Imports Microsoft.Identity.Client
 Module Program
 
     ''' <summary>
-    ''' The single EWS scope requested on every token call, kept in an Object that holds a string
-    ''' array and is passed to each MSAL acquisition.
+    ''' The single EWS scope requested on every token call and passed to each MSAL acquisition.
     ''' </summary>
-    Dim Scopes As Object = New String() { "https://outlook.office365.com/EWS.AccessAsUser.All" }
+    Dim Scopes As String() = { "https://outlook.office365.com/EWS.AccessAsUser.All" }
     Dim authority As String
-    ''' <summary>
-    ''' Holds a copy of the stored password while Login2Async builds its SecureString.
-    ''' </summary>
-    Private PW As String
     ''' <summary>
     ''' The shared EWS client; the connection routines set its Url, Credentials and headers in place
     ''' rather than creating a new instance.
@@ -76,7 +71,7 @@ Module Program
                         If Noresult Then System.Threading.Tasks.Task.Run(Function() Login2Async()).Wait() 'Second log in in case of LoginAsync() fail
                         ' Success is detected only through the shared field, not through the
                         ' functions' return values.
-                        If authResult Is Nothing = False Then skip = True
+                        If authResult IsNot Nothing Then skip = True
                         Thread.Sleep(2000)
                         Cnt = Cnt + 1
                     Loop While Not (skip Or Cnt = 90)
@@ -131,7 +126,7 @@ Module Program
                     Do
                         Global1.cnt = Global1.cnt + 1
                         System.Threading.Tasks.Task.Run(Function() LoginAsyncTest()).Wait()
-                        If authResult Is Nothing = False Then skip = True
+                        If authResult IsNot Nothing Then skip = True
                         Thread.Sleep(2000)
                     Loop While Not (skip Or Noresult)
                     exch.Url = New System.Uri("https://outlook.office365.com/EWS/Exchange.asmx")
@@ -157,8 +152,7 @@ Module Program
     ''' current client and cache before reconnecting.
     ''' </summary>
     Public Sub RefreshToken()
-        Const that As String = "Refresh token"
-        Logg.LogSynk("---", that, 0, "")
+        Logg.LogSynk("---", "Refresh token", 0, "")
         Winapi32.Sleep(60000)
         Global1.RenewToken = True
         ExchangeServerConnection()
@@ -192,10 +186,9 @@ Module Program
         Dim secureString As New SecureString()
         Noresult = False
         Try
-            PW = Global1.Settings.PassWLSynk
             ' The password is copied one character at a time because MSAL's username/password call
             ' takes a SecureString.
-            For Each c In PW 'password
+            For Each c In Global1.Settings.PassWLSynk
                 secureString.AppendChar(c)
             Next
             authResult = Await pca.AcquireTokenByUsernamePassword(Scopes, Global1.Settings.UserSynk, secureString).ExecuteAsync()
@@ -212,7 +205,7 @@ Module Program
     Private Async Function LoginAsyncTest() As System.Threading.Tasks.Task(Of AuthenticationResult)
         Dim accounts As IEnumerable(Of IAccount) = Await pca.GetAccountsAsync()
         Dim firstAccount = accounts.FirstOrDefault()
-        Dim etat As Boolean = False
+        Dim interactive As Boolean = False
         Noresult = False
         Try
             authResult = Await pca.AcquireTokenSilent(Scopes, firstAccount).ExecuteAsync()
@@ -221,7 +214,7 @@ Module Program
             ' Only a UI-required error with this HResult leads to the interactive prompt; other
             ' failures are logged and skip it.
             If ex.HResult = -2146233088 Then
-                etat = True
+                interactive = True
             Else
                 Logg.LogERR($"Error={ex.HResult}", ex.Message, "LoginAsync")
                 Noresult = True
@@ -230,7 +223,7 @@ Module Program
             Logg.LogERR($"Error={ex.HResult}", $"Error acquiring token silently:" + vbCrLf + ex.Message, "LoginAsync")
             Noresult = True
         End Try
-        If etat  Then
+        If interactive Then
             Try
                 authResult = Await pca.AcquireTokenInteractive(Scopes).ExecuteAsync()
                 Logg.LogSynk("---", "Token Interactive", 0, "")

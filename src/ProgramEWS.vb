@@ -86,8 +86,7 @@ Module ProgramEWS
                     If olAppointment.Location Is Nothing Then
                         Place = ""
                     Else
-                        Place = (olAppointment.Location.ToString)
-                        Place = Place.ToLower
+                        Place = olAppointment.Location.ToLower
                     End If
 
                     If Place = "sverige" Or Place = "sweden" Then
@@ -101,13 +100,12 @@ Module ProgramEWS
 
                     ' Makes one ConvertIds round trip per listed entry. A failed conversion leaves
                     ' an empty string in column 6.
-                    EntryId = CStr(olAppointment.Id.UniqueId.ToString)
-                    EntryId = ConvertEwsIDToHexEntryID(EntryId)
+                    EntryId = ConvertEwsIDToHexEntryID(olAppointment.Id.UniqueId)
 
                     If olAppointment.Subject Is Nothing Then
-                        Subjekt = ("Text saknas i Outlook..")
+                        Subjekt = "Text saknas i Outlook.."
                     Else
-                        Subjekt = olAppointment.Subject.ToString
+                        Subjekt = olAppointment.Subject
                     End If
 
                     ' A subject longer than 60 characters is cut to its first 60. Example: a
@@ -121,16 +119,16 @@ Module ProgramEWS
                     ' End on the 11th at 00:00, which gives SlutDatum on the 10th. Entries whose
                     ' last day falls before DateFrom are dropped.
                     If olAppointment.IsAllDayEvent = True Then
-                        StartDatum = (Format(olAppointment.Start, "yyyy-MM-dd"))
+                        StartDatum = Format(olAppointment.Start, "yyyy-MM-dd")
                         dt2 = olAppointment.End
-                        dt2 = DateAdd("d", CDbl(-1), dt2)
-                        SlutDatum = (Format(dt2, "yyyy-MM-dd"))
+                        dt2 = DateAdd("d", -1, dt2)
+                        SlutDatum = Format(dt2, "yyyy-MM-dd")
                         If dt2 < DateFrom Then
                             Continue For
                         End If
                     Else
-                        StartDatum = (Format(olAppointment.Start, "yyyy-MM-dd HH:mm:ss"))
-                        SlutDatum = (Format(olAppointment.End, "yyyy-MM-dd HH:mm:ss"))
+                        StartDatum = Format(olAppointment.Start, "yyyy-MM-dd HH:mm:ss")
+                        SlutDatum = Format(olAppointment.End, "yyyy-MM-dd HH:mm:ss")
                     End If
                     ' The item's own text stays empty, so the added subitems take indexes 1 to 12
                     ' as the trailing comments number them. Column 6 holds the hex entry id.
@@ -148,17 +146,17 @@ Module ProgramEWS
                     lvItem.SubItems.Add(Place)                               '9   Km-Ersätts
                     lvItem.SubItems.Add(olAppointment.Categories.ToString)   '10  Categories
                     lvItem.SubItems.Add(CStr(olAppointment.LegacyFreeBusyStatus)) '11 Busystatus
-                    lvItem.SubItems.Add(CStr(olAppointment.Id.UniqueId))     '12 Exchange ID
+                    lvItem.SubItems.Add(olAppointment.Id.UniqueId)           '12 Exchange ID
                     olViews.Add(lvItem)
                 Catch ex As ServiceResponseException
                     If ex.ErrorCode = 304 Then
-                        LogERR("Error=" & CStr(ex.HResult), ex.Message, "ReadAppointment")
+                        LogERR("Error=" & ex.HResult, ex.Message, "ReadAppointment")
                         Felkod = 6
                     Else
                         If ex.Message.IndexOf("Item not found") > -1 Then
-                            LogERR("Error=" & CStr(ex.HResult), ex.Message, "ReadAppointment")
+                            LogERR("Error=" & ex.HResult, ex.Message, "ReadAppointment")
                         Else
-                            LogERR("Error " & CStr(ex.HResult), ex.Message, "ReadAppointment")
+                            LogERR("Error " & ex.HResult, ex.Message, "ReadAppointment")
 
                         End If
                     End If
@@ -173,14 +171,14 @@ Module ProgramEWS
                             Call RefreshToken()
                         Else
                             If ex.Message.IndexOf("Item not found") > -1 Then
-                                LogERR("Error=" & CStr(ex.HResult), ex.Message, "ReadAppointment")
+                                LogERR("Error=" & ex.HResult, ex.Message, "ReadAppointment")
                                 Continue For
                             Else
-                                LogERR("Error=" & CStr(ex.HResult), ex.Message, "ReadAppointment")
+                                LogERR("Error=" & ex.HResult, ex.Message, "ReadAppointment")
                             End If
                         End If
                     Else
-                        LogERR("Error=" & CStr(ex.HResult), ex.Message, "ReadAppointment")
+                        LogERR("Error=" & ex.HResult, ex.Message, "ReadAppointment")
                     End If
                     AvbrytSynk = True
                 End Try
@@ -197,13 +195,13 @@ Module ProgramEWS
         Catch ex As ServiceResponseException
             frmMain.ListMS.EndUpdate()
             If ex.ErrorCode = 304 Then
-                LogERR("Error " & CStr(ex.HResult), ex.Message, "ReadAppointment")
+                LogERR("Error " & ex.HResult, ex.Message, "ReadAppointment")
                 Felkod = 6
             Else
                 If ex.Message.IndexOf("Item not found") > -1 Then
-                    LogERR("Error=" & CStr(ex.HResult), ex.Message, "ReadAppointment")
+                    LogERR("Error=" & ex.HResult, ex.Message, "ReadAppointment")
                 Else
-                    LogERR("Error=" & CStr(ex.HResult), ex.Message, "ReadAppointment")
+                    LogERR("Error=" & ex.HResult, ex.Message, "ReadAppointment")
 
                 End If
             End If
@@ -216,13 +214,13 @@ Module ProgramEWS
                     Call RefreshToken()
                 Else
                     If ex.Message.IndexOf("Item not found") > -1 Then
-                        LogERR("Error=" & CStr(ex.HResult), ex.Message, "ReadAppointment")
+                        LogERR("Error=" & ex.HResult, ex.Message, "ReadAppointment")
                     Else
-                        LogERR("Error=" & CStr(ex.HResult), ex.Message, "ReadAppointment")
+                        LogERR("Error=" & ex.HResult, ex.Message, "ReadAppointment")
                     End If
                 End If
             Else
-                LogERR("Error=" & CStr(ex.HResult), ex.Message, "ReadAppointment")
+                LogERR("Error=" & ex.HResult, ex.Message, "ReadAppointment")
             End If
             AvbrytSynk = True
         End Try
@@ -292,8 +290,7 @@ Module ProgramEWS
                 If olAppointment.Location Is Nothing Then
                     Place = ""
                 Else
-                    Place = (olAppointment.Location.ToString)
-                    Place = Place.ToLower
+                    Place = olAppointment.Location.ToLower
                 End If
                 If Place = "sverige" Or Place = "sweden" Then
                     Continue For
@@ -305,13 +302,12 @@ Module ProgramEWS
                     Continue For
                 End If
 
-                EntryId = CStr(item.Id.UniqueId.ToString)
-                EntryId = ConvertEwsIDToHexEntryID(EntryId)
+                EntryId = ConvertEwsIDToHexEntryID(item.Id.UniqueId)
 
                 If item.Subject Is Nothing Then
-                    Subjekt = ("Text saknas i Outlook..")
+                    Subjekt = "Text saknas i Outlook.."
                 Else
-                    Subjekt = item.Subject.ToString
+                    Subjekt = item.Subject
                 End If
 
                 If Len(Subjekt) > 60 Then
@@ -322,13 +318,13 @@ Module ProgramEWS
                 ' The all-day end date is converted to an inclusive last day as in
                 ' ReadAppointment, but entries that end before DateFrom are not dropped here.
                 If olAppointment.IsAllDayEvent = True Then
-                    StartDatum = (Format(olAppointment.Start, "yyyy-MM-dd"))
+                    StartDatum = Format(olAppointment.Start, "yyyy-MM-dd")
                     dt2 = olAppointment.End
-                    dt2 = DateAdd("d", CDbl(-1), dt2)
-                    SlutDatum = (Format(dt2, "yyyy-MM-dd"))
+                    dt2 = DateAdd("d", -1, dt2)
+                    SlutDatum = Format(dt2, "yyyy-MM-dd")
                 Else
-                    StartDatum = (Format(olAppointment.Start, "yyyy-MM-dd HH:mm:ss"))
-                    SlutDatum = (Format(olAppointment.End, "yyyy-MM-dd HH:mm:ss"))
+                    StartDatum = Format(olAppointment.Start, "yyyy-MM-dd HH:mm:ss")
+                    SlutDatum = Format(olAppointment.End, "yyyy-MM-dd HH:mm:ss")
                 End If
                 lvItem = New ListViewItem
                 lvItem.SubItems.Add(StartDatum)                          '1   Add Startdatum
@@ -343,7 +339,7 @@ Module ProgramEWS
                 lvItem.SubItems.Add(Place)                               '9   Km-Ersätts
                 lvItem.SubItems.Add(item.Categories.ToString)            '10  Categories
                 lvItem.SubItems.Add(CStr(olAppointment.LegacyFreeBusyStatus)) '11 Busystatus
-                lvItem.SubItems.Add(CStr(item.Id.UniqueId))              '12 Exchange ID
+                lvItem.SubItems.Add(item.Id.UniqueId)                    '12 Exchange ID
                 olViews.Add(lvItem)
             Next
             frmMain.ListMS.Items.AddRange(olViews.ToArray)
@@ -353,7 +349,7 @@ Module ProgramEWS
 
         Catch ex As Exception
             frmMain.ListMS.EndUpdate()
-            LogERR("Error=" & CStr(ex.HResult), ex.Message, "ReadAppointment")
+            LogERR("Error=" & ex.HResult, ex.Message, "ReadAppointment")
             AvbrytSynk = True
         End Try
 
@@ -369,8 +365,7 @@ Module ProgramEWS
         Dim Kats As New StringList
 
         Try
-            Dim objAppointment As Appointment = newAppointment
-            objAppointment.Subject = Trim(Person.Text)
+            newAppointment.Subject = Trim(Person.Text)
             ' When DataToNote is set, the note is rebuilt first, and the result is written back to
             ' Person.Anteckning as well as used for the body.
             If Settings.DataToNote <> 0 Then
@@ -384,41 +379,37 @@ Module ProgramEWS
                 If Person.Anteckning.IndexOf("<http") > -1 Then
                     'Lämna länken orörd
                 Else
-                    Dim Anteckning As String = Person.Anteckning
-                    Anteckning = Replace(Anteckning, vbCrLf, "<br>")
-                    objAppointment.Body = Anteckning
+                    newAppointment.Body = Replace(Person.Anteckning, vbCrLf, "<br>")
                 End If
             Else
-                objAppointment.Body = ""
+                newAppointment.Body = ""
             End If
 
             If Person.Uppref > 0 Then
-                objAppointment.Location = HämtaProjektnamn(Person.Uppref)
+                newAppointment.Location = HämtaProjektnamn(Person.Uppref)
             End If
 
             ' A start or end time above zero makes the entry timed. The dates are formatted to
             ' text and joined with the text from CnvTimMin before CDate parses them back.
             If Person.Startkl > 0 Or Person.Slutkl > 0 Then
-                objAppointment.IsAllDayEvent = False
-                objAppointment.Start = CDate(Format(Person.StartDatum, "yyyy-MM-dd") & " " & CnvTimMin(Person.Startkl))
-                objAppointment.End = CDate(Format(Person.SlutDatum, "yyyy-MM-dd") & " " & CnvTimMin(Person.Slutkl))
+                newAppointment.IsAllDayEvent = False
+                newAppointment.Start = CDate(Format(Person.StartDatum, "yyyy-MM-dd") & " " & CnvTimMin(Person.Startkl))
+                newAppointment.End = CDate(Format(Person.SlutDatum, "yyyy-MM-dd") & " " & CnvTimMin(Person.Slutkl))
             Else
-                ' The value set on the first End line is replaced on the next line, so End is
-                ' SlutDatum plus one day. Example: an activity planned from the 10th to the 12th
-                ' gets End on the 13th, the exclusive all-day end that ReadAppointment turns back
-                ' into the 12th.
-                objAppointment.IsAllDayEvent = True
-                objAppointment.Start = CDate(Format(Person.StartDatum, "yyyy-MM-dd"))
-                objAppointment.End = CDate(Format(Person.SlutDatum, "yyyy-MM-dd"))
-                objAppointment.End = DateAdd("d", 1, (Person.SlutDatum))
+                ' End is SlutDatum plus one day. Example: an activity planned from the 10th to
+                ' the 12th gets End on the 13th, the exclusive all-day end that ReadAppointment
+                ' turns back into the 12th.
+                newAppointment.IsAllDayEvent = True
+                newAppointment.Start = CDate(Format(Person.StartDatum, "yyyy-MM-dd"))
+                newAppointment.End = DateAdd("d", 1, Person.SlutDatum)
             End If
             ' LarmKl is used as minutes before start. A value of zero or less switches the
             ' reminder off.
             If Person.LarmKl > 0 Then
-                objAppointment.ReminderMinutesBeforeStart = Person.LarmKl
-                objAppointment.IsReminderSet = True
+                newAppointment.ReminderMinutesBeforeStart = Person.LarmKl
+                newAppointment.IsReminderSet = True
             Else
-                objAppointment.IsReminderSet = False
+                newAppointment.IsReminderSet = False
             End If
             ' The categories are the activity's filter category, when Filter is above zero, plus
             ' KatSynka when it is set. Adding KatSynka keeps the entry visible to the KatSynka
@@ -430,7 +421,7 @@ Module ProgramEWS
             If Len(Settings.KatSynka) > 0 Then
                 Kats.Add(Settings.KatSynka)
             End If
-            objAppointment.Categories = Kats
+            newAppointment.Categories = Kats
             ' Person.Ledig is always recomputed from the filter category, so any value set before
             ' this call is overwritten.
             If HämtaFrånvaroKat(Person.Filter) = 1 Then
@@ -443,25 +434,25 @@ Module ProgramEWS
             ' always Free. A BusyStatus value other than 0 or 1 leaves the status the new
             ' appointment already had.
             If Person.Ledig = 1 Then
-                objAppointment.LegacyFreeBusyStatus = LegacyFreeBusyStatus.OOF
+                newAppointment.LegacyFreeBusyStatus = LegacyFreeBusyStatus.OOF
             Else
                 If Person.Startkl > 0 Or Person.Slutkl > 0 Then
                     Select Case Settings.BusyStatus2
                         Case 0 'Free
-                            objAppointment.LegacyFreeBusyStatus = LegacyFreeBusyStatus.Free
+                            newAppointment.LegacyFreeBusyStatus = LegacyFreeBusyStatus.Free
                         Case 1 'Busy
-                            objAppointment.LegacyFreeBusyStatus = LegacyFreeBusyStatus.Busy
+                            newAppointment.LegacyFreeBusyStatus = LegacyFreeBusyStatus.Busy
                     End Select
 
                 Else
                     If Person.Planned = 0 Then
-                        objAppointment.LegacyFreeBusyStatus = LegacyFreeBusyStatus.Free
+                        newAppointment.LegacyFreeBusyStatus = LegacyFreeBusyStatus.Free
                     Else
                         Select Case Settings.BusyStatus1
                             Case 0 'Free
-                                objAppointment.LegacyFreeBusyStatus = LegacyFreeBusyStatus.Free
+                                newAppointment.LegacyFreeBusyStatus = LegacyFreeBusyStatus.Free
                             Case 1 'Busy
-                                objAppointment.LegacyFreeBusyStatus = LegacyFreeBusyStatus.Busy
+                                newAppointment.LegacyFreeBusyStatus = LegacyFreeBusyStatus.Busy
                         End Select
 
                     End If
@@ -475,11 +466,10 @@ Module ProgramEWS
             Dim folderid As New FolderId(WellKnownFolderName.Calendar, gsSynka.ExchangeID)
             ' SendToNone stores the entry in the mailbox's calendar without sending meeting
             ' requests.
-            objAppointment.Save(folderid, SendInvitationsMode.SendToNone)
+            newAppointment.Save(folderid, SendInvitationsMode.SendToNone)
             cntADD += 1
-            objAppointment = Nothing
             ' Id is filled in by Save, so this conversion and the rebind below must follow it.
-            EntryId = ConvertEwsIDToHexEntryID(CStr(newAppointment.Id.UniqueId.ToString))
+            EntryId = ConvertEwsIDToHexEntryID(newAppointment.Id.UniqueId)
             ' A fresh bind reads LastModifiedTime as the server recorded it, which the caller
             ' keeps for later change checks.
             Dim newApt As Appointment = Appointment.Bind(exch, New ItemId(newAppointment.Id.UniqueId))
@@ -490,10 +480,10 @@ Module ProgramEWS
                 If ex.Message.IndexOf("401") > -1 Then
                     Call RefreshToken()
                 Else
-                    LogERR("Error=" & CStr(ex.HResult), ex.Message, "AddAppointment")
+                    LogERR("Error=" & ex.HResult, ex.Message, "AddAppointment")
                 End If
             Else
-                LogERR("Error=" & CStr(ex.HResult), ex.Message, "AddAppointment")
+                LogERR("Error=" & ex.HResult, ex.Message, "AddAppointment")
 
             End If
         End Try
@@ -523,10 +513,10 @@ Module ProgramEWS
                 If ex.Message.IndexOf("401") > -1 Then
                     Call RefreshToken()
                 Else
-                    LogERR("Error=" & CStr(ex.HResult), ex.Message, "DelAppointment")
+                    LogERR("Error=" & ex.HResult, ex.Message, "DelAppointment")
                 End If
             Else
-                LogERR("Error=" & CStr(ex.HResult), ex.Message, "DelAppointment")
+                LogERR("Error=" & ex.HResult, ex.Message, "DelAppointment")
             End If
         End Try
 
@@ -545,22 +535,20 @@ Module ProgramEWS
         Dim props As New PropertySet(ItemSchema.Subject, AppointmentSchema.Start, AppointmentSchema.End, AppointmentSchema.IsAllDayEvent, AppointmentSchema.Location, ItemSchema.ReminderMinutesBeforeStart, ItemSchema.Categories, AppointmentSchema.LegacyFreeBusyStatus, ItemSchema.Body, ItemSchema.TextBody)
         Dim Kats As New StringList
         Try
-            Dim objApp As Appointment = objAppointment
             ' Loads the fields that are overwritten below. Setting them one by one on the loaded
             ' item is what Update then sends.
             objAppointment.Load(props)
-            objApp.Subject = Trim(Person.Text)
+            objAppointment.Subject = Trim(Person.Text)
             If Person.Startkl > 0 Or Person.Slutkl > 0 Then
-                objApp.IsAllDayEvent = False
-                objApp.Start = CDate(Format(Person.StartDatum, "yyyy-MM-dd") & " " & CnvTimMin(Person.Startkl))
-                objApp.End = CDate(Format(Person.SlutDatum, "yyyy-MM-dd") & " " & CnvTimMin(Person.Slutkl))
+                objAppointment.IsAllDayEvent = False
+                objAppointment.Start = CDate(Format(Person.StartDatum, "yyyy-MM-dd") & " " & CnvTimMin(Person.Startkl))
+                objAppointment.End = CDate(Format(Person.SlutDatum, "yyyy-MM-dd") & " " & CnvTimMin(Person.Slutkl))
             Else
                 ' Unlike AddAppointment, Start takes StartDatum unformatted, so any time part it
                 ' holds is kept. End is SlutDatum plus one day, the exclusive all-day end.
-                objApp.IsAllDayEvent = True
-                objApp.Start = Person.StartDatum
-                Dim dt As Date = DateAdd("d", 1, Person.SlutDatum)
-                objApp.End = dt
+                objAppointment.IsAllDayEvent = True
+                objAppointment.Start = Person.StartDatum
+                objAppointment.End = DateAdd("d", 1, Person.SlutDatum)
             End If
             ' Uses the same rule as AddAppointment: line breaks become <br>. When the note
             ' contains "<http", the body already on the entry is left as it is.
@@ -569,25 +557,23 @@ Module ProgramEWS
                 If Person.Anteckning.IndexOf("<http") > -1 Then
                     'Lämna länken orörd
                 Else
-                    Dim Anteckning As String = Person.Anteckning
-                    Anteckning = Replace(Anteckning, vbCrLf, "<br>")
-                    objApp.Body = Anteckning
+                    objAppointment.Body = Replace(Person.Anteckning, vbCrLf, "<br>")
                 End If
             Else
-                objApp.Body = ""
+                objAppointment.Body = ""
             End If
             ' Without a project, Location is cleared instead of keeping the old value.
             If Person.Uppref > 0 Then
-                objApp.Location = HämtaProjektnamn(Person.Uppref)
+                objAppointment.Location = HämtaProjektnamn(Person.Uppref)
             Else
-                objApp.Location = ""
+                objAppointment.Location = ""
             End If
             ' Only the reminder minutes are changed. IsReminderSet is not touched here, so a
             ' reminder switched off in the calendar stays off.
             If Person.LarmKl > 0 Then
-                objApp.ReminderMinutesBeforeStart = Person.LarmKl
+                objAppointment.ReminderMinutesBeforeStart = Person.LarmKl
             Else
-                objApp.ReminderMinutesBeforeStart = 0
+                objAppointment.ReminderMinutesBeforeStart = 0
             End If
 
             If Person.Filter > 0 Then
@@ -600,7 +586,7 @@ Module ProgramEWS
 
             ' Categories are replaced with exactly the filter category and KatSynka, so categories
             ' added in the calendar itself are dropped.
-            objApp.Categories = Kats
+            objAppointment.Categories = Kats
 
             If HämtaFrånvaroKat(Person.Filter) = 1 Then
                 Person.Ledig = 1
@@ -609,26 +595,26 @@ Module ProgramEWS
             End If
             ' Free is set first as the default, so a BusyStatus value other than 0 or 1 gives Free
             ' here rather than leaving the previous status.
-            objApp.LegacyFreeBusyStatus = LegacyFreeBusyStatus.Free
+            objAppointment.LegacyFreeBusyStatus = LegacyFreeBusyStatus.Free
             If Person.Ledig = 1 Then
-                objApp.LegacyFreeBusyStatus = LegacyFreeBusyStatus.OOF
+                objAppointment.LegacyFreeBusyStatus = LegacyFreeBusyStatus.OOF
             Else
                 If Person.Startkl > 0 Or Person.Slutkl > 0 Then
                     Select Case Settings.BusyStatus2
                         Case 0 'Free
-                            objApp.LegacyFreeBusyStatus = LegacyFreeBusyStatus.Free
+                            objAppointment.LegacyFreeBusyStatus = LegacyFreeBusyStatus.Free
                         Case 1 'Busy
-                            objApp.LegacyFreeBusyStatus = LegacyFreeBusyStatus.Busy
+                            objAppointment.LegacyFreeBusyStatus = LegacyFreeBusyStatus.Busy
                     End Select
                 Else
                     If Person.Planned = 0 Then
-                        objApp.LegacyFreeBusyStatus = LegacyFreeBusyStatus.Free
+                        objAppointment.LegacyFreeBusyStatus = LegacyFreeBusyStatus.Free
                     Else
                         Select Case Settings.BusyStatus1
                             Case 0 'Free
-                                objApp.LegacyFreeBusyStatus = LegacyFreeBusyStatus.Free
+                                objAppointment.LegacyFreeBusyStatus = LegacyFreeBusyStatus.Free
                             Case 1 'Busy
-                                objApp.LegacyFreeBusyStatus = LegacyFreeBusyStatus.Busy
+                                objAppointment.LegacyFreeBusyStatus = LegacyFreeBusyStatus.Busy
                         End Select
 
                     End If
@@ -637,24 +623,23 @@ Module ProgramEWS
             End If
             ' AlwaysOverwrite writes these values even if the entry changed on the server after it
             ' was loaded. SendToNone sends no updates to attendees.
-            objApp.Update(ConflictResolutionMode.AlwaysOverwrite, SendInvitationsOrCancellationsMode.SendToNone)
+            objAppointment.Update(ConflictResolutionMode.AlwaysOverwrite, SendInvitationsOrCancellationsMode.SendToNone)
             cntMOD += 1
             ' A rebind that loads only LastModifiedTime picks up the time set by the update just
             ' made.
             Dim NyApp As Appointment = Appointment.Bind(exch, New ItemId(appointmentId), New PropertySet(ItemSchema.LastModifiedTime))
             LastModTime = NyApp.LastModifiedTime
             NyApp = Nothing
-            objApp = Nothing
             objAppointment = Nothing
         Catch ex As Exception
             If ex.HResult = &H80131500 Then
                 If ex.Message.IndexOf("401") > -1 Then
                     Call RefreshToken()
                 Else
-                    LogERR("Error=" & CStr(ex.HResult), ex.Message, "UpdateAppointment")
+                    LogERR("Error=" & ex.HResult, ex.Message, "UpdateAppointment")
                 End If
             Else
-                LogERR("Error=" & CStr(ex.HResult), ex.Message, "UpdateAppointment")
+                LogERR("Error=" & ex.HResult, ex.Message, "UpdateAppointment")
             End If
         End Try
     End Sub
@@ -681,10 +666,10 @@ Module ProgramEWS
                 If ex.Message.IndexOf("401") > -1 Then
                     Call RefreshToken()
                 Else
-                    LogERR("Error=" & CStr(ex.HResult), ex.Message, "ConvertHexEntryIdToEwsId")
+                    LogERR("Error=" & ex.HResult, ex.Message, "ConvertHexEntryIdToEwsId")
                 End If
             Else
-                LogERR("Error=" & CStr(ex.HResult), ex.Message, "ConvertHexEntryIdToEwsId")
+                LogERR("Error=" & ex.HResult, ex.Message, "ConvertHexEntryIdToEwsId")
             End If
         End Try
         Return ewsid
@@ -709,8 +694,6 @@ Module ProgramEWS
             ' Sends a batch of one id, and the single response is read with First().
             Dim responses As ServiceResponseCollection(Of ConvertIdResponse) = exch.ConvertIds(ewsList, IdFormat.HexEntryId)
 
-            Dim unique As New AlternateId()
-            unique.Format = IdFormat.HexEntryId
             HexEntryID = DirectCast(responses.First().ConvertedId, AlternateId).UniqueId
             ewsid = Nothing
             ewsList = Nothing
@@ -719,10 +702,10 @@ Module ProgramEWS
                 If ex.Message.IndexOf("401") > -1 Then
                     Call RefreshToken()
                 Else
-                    LogERR("Error=" & CStr(ex.HResult), ex.Message, "ConvertEwsIDToHexEntryID")
+                    LogERR("Error=" & ex.HResult, ex.Message, "ConvertEwsIDToHexEntryID")
                 End If
             Else
-                LogERR("Error=" & CStr(ex.HResult), ex.Message, "ConvertEwsIDToHexEntryID")
+                LogERR("Error=" & ex.HResult, ex.Message, "ConvertEwsIDToHexEntryID")
             End If
         End Try
 
@@ -751,7 +734,7 @@ Module ProgramEWS
                 Next
             End If
         Catch ex As Exception
-            LogERR("Error=" & CStr(ex.HResult), ex.Message, "AddBilagor")
+            LogERR("Error=" & ex.HResult, ex.Message, "AddBilagor")
         End Try
     End Sub
 
@@ -769,7 +752,7 @@ Module ProgramEWS
             If Person.Anteckning IsNot Nothing AndAlso Len(Person.Anteckning) > 0 Then
                 ' Only the text before the first "[Kunddata]" survives. A note that starts with
                 ' the marker keeps no user text.
-                Dim i As Integer = (Person.Anteckning.IndexOf("[Kunddata]"))
+                Dim i As Integer = Person.Anteckning.IndexOf("[Kunddata]")
                 If i = -1 Then
                     Data = Person.Anteckning
                 Else
@@ -835,7 +818,7 @@ Module ProgramEWS
             If Person.Checkbox4 <> 0 Then Data = Data & HämtaSetupBok("Info43") & vbCrLf
             Anteckning = Data
         Catch ex As Exception
-            LogERR("Error=" & CStr(ex.HResult), ex.Message, "SkrivDataToNote")
+            LogERR("Error=" & ex.HResult, ex.Message, "SkrivDataToNote")
         End Try
 
         Return Anteckning

@@ -9,13 +9,6 @@ Imports System.Data.SqlClient
 Module ProgramSQL
 
   ''' <summary>
-  ''' ReadData and ÄrTabellKopplad each declare a local with the same name as these fields, so those
-  ''' methods read and write their locals, not these.
-  ''' </summary>
-  Dim Tabell As String
-  Dim Kopplad As Boolean
-
-  ''' <summary>
   ''' Fills frmMain.ListEP in two passes. The first pass adds entries of the current calendar
   ''' (gsSynka.TabellID). The second adds entries of each linked table that reference this calendar,
   ''' one list row per entry. The per-row helpers it calls, HämtaFilternamn and ProjektStatusOffert,
@@ -29,7 +22,6 @@ Module ProgramSQL
     Dim StartTid, SluttidTid As String
     Dim Dat1, Dat2 As Date
     Dim Startkl, slutkl As Integer
-    Dim liveItem As New ListViewItem
     Dim EntryID, GID, RdEntryID As String
     Dim p, p1 As Integer
     Dim Resurser As String
@@ -279,7 +271,6 @@ SkipPost1:
       ' the string array becomes "True".
       For i As Integer = 0 To frmMain.ListEP.Items.Count - 1
         If frmMain.ListEP.Items(i).SubItems(6).Text = "True" Then
-          liveItem.ImageIndex = 0
           frmMain.ListEP.Items(i).ImageIndex = 0
         End If
       Next
@@ -768,7 +759,6 @@ SkipPost1:
   Public Sub LaddaKategorier()
     Dim MyCount As Integer
     Dim MaxCount As Integer = 0
-    Dim NewMyCount As Integer = 0
 
     Try
       ConnectToDB()
@@ -778,7 +768,6 @@ SkipPost1:
       myReader = myCmd.ExecuteReader
 
       Do While myReader.Read
-        NewMyCount += 1
         MyCount = myReader.GetInt16(0)
         If MyCount > MaxCount Then
           ReDim Preserve NamnKategori(MyCount)
@@ -1063,7 +1052,6 @@ SkipPost1:
       myCmd.CommandText = "UPDATE [" & TabellID & "]SET [EntryID]=@EntryID,
                                         [Created]=@Created,
                                         [CreatedTime]=@Createdtime WHERE [PostID]=" & PostID
-      If Person.CreatedTime = Nothing Then Person.CreatedTime = Now
       If Person.CreatedTime = Nothing Then Person.CreatedTime = Now
       With myCmd.Parameters
         .Clear()

@@ -490,7 +490,6 @@ SetupInfo:
             ' On any error the Exchange service is rebuilt and reconnected so the next user starts
             ' on a new connection.
             LogERR("Error=" & ex.HResult, ex.Message, "SyncCalendar")
-            exch = Nothing
             exch = New ExchangeService(ExchangeVersion.Exchange2013_SP1)
             ExchangeServerConnection()
         End Try

@@ -88,35 +88,29 @@ Module Startup
     Public Sub ReadFromINI()
 
         Try
-            Dim sRäknare As String
-            sRäknare = HämtaINI(Application.StartupPath & "\tidplan.ini", "Databas", "Path", Application.StartupPath)
-            gsPathData = sRäknare
+            Dim sAccessUsed As String
+            gsPathData = HämtaINI(Application.StartupPath & "\tidplan.ini", "Databas", "Path", Application.StartupPath)
             If gsPathData.Substring(gsPathData.Length - 1, 1) = "\" Then gsPathData = gsPathData.Substring(0, gsPathData.Length - 1) ' Ta bort "\" sist i strängen
             If gsPathData.Substring(gsPathData.Length - 1, 1) = "\" Then
                 gsPathDB = gsPathData & "Databas"
             Else
                 gsPathDB = gsPathData & "\Databas"
             End If
-            sRäknare = HämtaINI(Application.StartupPath & "\tidplan.ini", "Connection", "Provider", "SQLOLEDB")
-            gsDBConn.Provider = sRäknare
-            sRäknare = HämtaINI(Application.StartupPath & "\tidplan.ini", "Connection", "ServerName", "dbserver.example\SQLEXPRESS")
-            gsDBConn.Servername = sRäknare
+            gsDBConn.Provider = HämtaINI(Application.StartupPath & "\tidplan.ini", "Connection", "Provider", "SQLOLEDB")
+            gsDBConn.Servername = HämtaINI(Application.StartupPath & "\tidplan.ini", "Connection", "ServerName", "dbserver.example\SQLEXPRESS")
 
 
-            sRäknare = HämtaINI(Application.StartupPath & "\tidplan.ini", "Connection", "Authentication", "0")
-            gsDBConn.Authentication = sRäknare
+            gsDBConn.Authentication = HämtaINI(Application.StartupPath & "\tidplan.ini", "Connection", "Authentication", "0")
 
-            sRäknare = HämtaINI(Application.StartupPath & "\tidplan.ini", "Connection", "Username", "")
-            gsDBConn.Username = sRäknare
+            gsDBConn.Username = HämtaINI(Application.StartupPath & "\tidplan.ini", "Connection", "Username", "")
 
-            sRäknare = HämtaINI(Application.StartupPath & "\tidplan.ini", "Connection", "Password", "")
-            gsDBConn.Password = sRäknare
+            gsDBConn.Password = HämtaINI(Application.StartupPath & "\tidplan.ini", "Connection", "Password", "")
 
-            sRäknare = HämtaINI(Application.StartupPath & "\tidplan.ini", "Connection", "AccessUsed", "0")
-            If sRäknare.ToLower = "true" Then
+            sAccessUsed = HämtaINI(Application.StartupPath & "\tidplan.ini", "Connection", "AccessUsed", "0")
+            If sAccessUsed.ToLower = "true" Then
                 gsDBConn.AccessUsed = 1
             Else
-                gsDBConn.AccessUsed = sRäknare
+                gsDBConn.AccessUsed = sAccessUsed
             End If
 
 
@@ -130,12 +124,11 @@ Module Startup
         ' Läs inställningar till objektet Settings
 
         Dim RsSetup As SqlClient.SqlDataReader = Nothing
-        Dim sDen, sCel, sSort As String
         Dim IxBack As Integer = 0
 
         Try
             ConnectToDB_EP() ' Loggar in
-            If ConnEP.State = 0 Then ConnEP.Open()
+            If ConnEP.State = ConnectionState.Closed Then ConnEP.Open()
             If ConnEP.State = ConnectionState.Open Then
 
                 ' Databaser att synka mellan
@@ -171,8 +164,7 @@ Module Startup
                     Settings.TypAuth = Val(RsSetup![TypAuth] & "")
                     Settings.UserSynk = RsSetup![Admin] & ""
                     Settings.AliasSynk = RsSetup![AdminSynk] & ""
-                    sSort = RsSetup![Password] & ""
-                    Settings.PassWLSynk = DeKrypteraKodPass(sSort)
+                    Settings.PassWLSynk = DeKrypteraKodPass(RsSetup![Password] & "")
                     Settings.ClientID = RsSetup![ClientID] & ""
                     Settings.TenantID = RsSetup![TenantID] & ""
                     Settings.Profilnamn = RsSetup![Profilnamn] & ""
@@ -199,8 +191,7 @@ Module Startup
         Dim AdoCommand As New OleDbCommand
         Dim AdoConnection As OleDbConnection
         Dim AdoReader As OleDbDataReader = Nothing
-        Dim AdoDataSet As New DataSet
-        Dim SQL, sDen, sCel, sSort As String
+        Dim SQL As String
         Dim IxBack As Integer = 0
         gsDBConn.Provider2 = "Microsoft.Jet.OLEDB.4.0"
 
@@ -244,8 +235,7 @@ Module Startup
                     Settings.DelOutlook = AdoReader![DelOutlook]
                     Settings.TypAuth = Val(AdoReader![TypAuth] & "")
                     Settings.UserSynk = AdoReader![Admin] & ""
-                    sSort = AdoReader![Password] & ""
-                    Settings.PassWLSynk = DeKrypteraKodPass(sSort)
+                    Settings.PassWLSynk = DeKrypteraKodPass(AdoReader![Password] & "")
                     Settings.ClientID = AdoReader![ClientID] & ""
                     Settings.TenantID = AdoReader![TenantID] & ""
                     Settings.Profilnamn = AdoReader![Profilnamn] & ""
@@ -370,7 +360,7 @@ Module Startup
 
         ' Hämta tidsintervallet (period från-till)
         DateFrom = Format(Now, "yyyy-MM-dd")
-        DateFrom = DateAdd("m", -1.0, DateFrom)
+        DateFrom = DateAdd("m", -1, DateFrom)
         DateTo = DateAdd("m", Settings.SyncDuration + 1, DateFrom)
 
     End Sub
@@ -398,8 +388,7 @@ Module Startup
                     LogStart = HämtaStarttid()
             End Select
 
-            If OneUserOnly Then
-            Else
+            If Not OneUserOnly Then
                 LogAll(LogStart, strTid, cntSynkTab, MemStatus, cntErr, cntAll)
             End If
 
@@ -559,7 +548,6 @@ Module Startup
 
     Public Function HämtaINI(ByVal Filnamn As String, ByVal Section As String, ByVal Sökord As String, ByVal DefaultText As String) As String
 
-        Dim RetVal As Integer
         Dim sTemp, Retur As String
         Dim sBuff As String
         Dim I As Integer

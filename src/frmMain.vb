@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Data.SqlClient
 Imports Microsoft.Exchange.WebServices.Data
-Imports System.Type
 
 ''' <summary>
 ''' Main window that loads a database's user list, reads one user's planning rows and Exchange
@@ -79,8 +78,6 @@ Public Class frmMain
         Dim Listindex As Integer
         Dim NewString() As String
         Dim icnt As Integer
-        Dim JmfrLista As Integer
-        Dim Men As Integer
 
         cnt = 0
 
@@ -147,8 +144,7 @@ Public Class frmMain
         ' The record count logged below is ListEP's item count taken after this call.
         ReadData()
         ListEP.Refresh()
-        JmfrLista = ListEP.Items.Count
-        Logg.LogSynk("---", "No records=" & JmfrLista, 0, "")
+        Logg.LogSynk("---", "No records=" & ListEP.Items.Count, 0, "")
 
         ' Connect to Exchnag-server
         Try
@@ -175,8 +171,7 @@ Public Class frmMain
         ' total.
         ReadAppointment(exch)
         ListMS.Refresh()
-        Men = ListMS.Items.Count
-        Logg.LogSynk("---", "No items=" & Men, 0, "")
+        Logg.LogSynk("---", "No items=" & ListMS.Items.Count, 0, "")
 
         ' Sort by category
         ListEP.ListViewItemSorter = New ListViewItemComparer(1)
@@ -218,9 +213,9 @@ Public Class frmMain
         ' TypAuth 0 and 1 add an authentication line; any other value adds nothing.
         Select Case Settings.TypAuth
             Case 0
-                str = str + "Modern Authentication (OAuth 2.0)"
+                str = str + sAuth0
             Case 1
-                str = str + "Basic Authentication (Legacy)"
+                str = str + sAuth1
             Case Else
         End Select
 
@@ -297,7 +292,7 @@ Public Class frmMain
         ' The bracketed total is 1 for a single user, otherwise the size of ListUsers.
         If CboUsers.SelectedIndex > 0 Then
 
-            LblCounter.Text = "0 (" + "1" + ")"
+            LblCounter.Text = "0 (1)"
 
         Else
 
@@ -314,7 +309,6 @@ Public Class frmMain
         Dim Listindex As Integer
         Dim NewString() As String
         Dim icnt As Integer
-        Dim Men As Integer
 
         ' Reset counters
         cnt = 0
@@ -363,8 +357,7 @@ Public Class frmMain
         ' lists are resorted.
         ReadAppointment(exch)
         ListMS.Refresh()
-        Men = ListMS.Items.Count
-        Logg.LogSynk("---", "No items=" & Men, 0, "")
+        Logg.LogSynk("---", "No items=" & ListMS.Items.Count, 0, "")
 
         ' Sort by category
         ListEP.ListViewItemSorter = New ListViewItemComparer(1)
@@ -464,25 +457,21 @@ Public Class frmMain
                         Dim folder__1 As Folder = Folder.Bind(exch, New FolderId(WellKnownFolderName.Calendar, New Mailbox(gsSynka.ExchangeID)), folderIds)
 
                         Dim bFound As Boolean = False
-                        Dim n As Integer
-
                         For j = 0 To folder__1.Permissions.Count - 1
-
-                            n = j
 
                             ' With no alias set, UserSynk is sought, otherwise AliasSynk; both
                             ' sides are lower-cased, so the case of the stored address does not
                             ' matter.
                             If Settings.AliasSynk.Length = 0 Then
 
-                                If Settings.UserSynk.ToLower <> LCase(folder__1.Permissions.ToArray(n).UserId.PrimarySmtpAddress) Then Continue For
+                                If Settings.UserSynk.ToLower <> LCase(folder__1.Permissions.ToArray(j).UserId.PrimarySmtpAddress) Then Continue For
 
                                 bFound = True
                                 Exit For
 
                             Else
 
-                                If Settings.AliasSynk.ToLower = LCase(folder__1.Permissions.ToArray(n).UserId.PrimarySmtpAddress) Then
+                                If Settings.AliasSynk.ToLower = LCase(folder__1.Permissions.ToArray(j).UserId.PrimarySmtpAddress) Then
                                     bFound = True
                                     Exit For
                                 End If
@@ -491,10 +480,10 @@ Public Class frmMain
 
                         Next
 
-                        ' On a match n is the matched entry; with no match the sync account has
+                        ' On a match j is the matched entry; with no match the sync account has
                         ' no permission on the calendar, which is logged as None.
                         If bFound Then
-                            LogUsers(gsSynka.ExchangeID, folder__1.Permissions.ToArray(n).UserId.PrimarySmtpAddress, RetPermission(folder__1.Permissions.ToArray(n).PermissionLevel))
+                            LogUsers(gsSynka.ExchangeID, folder__1.Permissions.ToArray(j).UserId.PrimarySmtpAddress, RetPermission(folder__1.Permissions.ToArray(j).PermissionLevel))
                         Else
                             LogUsers(gsSynka.ExchangeID, "This Calendar is not shared", RetPermission(0))
                         End If
@@ -527,21 +516,17 @@ Public Class frmMain
                 Dim folder__1 As CalendarFolder = CalendarFolder.Bind(exch, New FolderId(WellKnownFolderName.Calendar, New Mailbox(gsSynka.ExchangeID)), folderIds)
 
                 Dim bFound As Boolean = False
-                Dim n As Integer
-
                 For j = 0 To folder__1.Permissions.Count - 1
-
-                    n = j
 
                     ' Same match rule as the all-calendars loop: UserSynk when no alias is set,
                     ' otherwise AliasSynk.
                     If Settings.AliasSynk.Length = 0 Then
-                        If Settings.UserSynk.ToLower <> LCase(folder__1.Permissions.ToArray(n).UserId.PrimarySmtpAddress) Then Continue For
+                        If Settings.UserSynk.ToLower <> LCase(folder__1.Permissions.ToArray(j).UserId.PrimarySmtpAddress) Then Continue For
                         bFound = True
                         Exit For
                     End If
 
-                    If Settings.AliasSynk.ToLower = LCase(folder__1.Permissions.ToArray(n).UserId.PrimarySmtpAddress) Then
+                    If Settings.AliasSynk.ToLower = LCase(folder__1.Permissions.ToArray(j).UserId.PrimarySmtpAddress) Then
                         bFound = True
                         Exit For
                     End If
@@ -553,12 +538,12 @@ Public Class frmMain
                 ' integer index into the tables above.
                 If bFound Then
 
-                    str = "UserID: " + folder__1.Permissions.ToArray(n).UserId.PrimarySmtpAddress + vbNewLine
-                    str = str + "Permission: " + RetPermission(CInt(folder__1.Permissions.ToArray(n).PermissionLevel)) + vbNewLine
-                    str = str + "ReadItems: " + RetMembs(CInt(folder__1.Permissions.ToArray(n).ReadItems)) + vbNewLine
-                    str = str + "EditItems: " + RetScope(CInt(folder__1.Permissions.ToArray(n).EditItems)) + vbNewLine
-                    str = str + "DeleteItems: " + RetScope(CInt(folder__1.Permissions.ToArray(n).DeleteItems)) + vbNewLine
-                    str = str + "CanCreateItems: " & folder__1.Permissions.ToArray(n).CanCreateItems & vbNewLine
+                    str = "UserID: " + folder__1.Permissions.ToArray(j).UserId.PrimarySmtpAddress + vbNewLine
+                    str = str + "Permission: " + RetPermission(CInt(folder__1.Permissions.ToArray(j).PermissionLevel)) + vbNewLine
+                    str = str + "ReadItems: " + RetMembs(CInt(folder__1.Permissions.ToArray(j).ReadItems)) + vbNewLine
+                    str = str + "EditItems: " + RetScope(CInt(folder__1.Permissions.ToArray(j).EditItems)) + vbNewLine
+                    str = str + "DeleteItems: " + RetScope(CInt(folder__1.Permissions.ToArray(j).DeleteItems)) + vbNewLine
+                    str = str + "CanCreateItems: " & folder__1.Permissions.ToArray(j).CanCreateItems & vbNewLine
                     str = str + vbNewLine
 
                 Else

@@ -213,11 +213,9 @@ Module modSynka
                                                 Person.Slutkl = CInt(Format(klockslag, "HHmm"))
                                                 Person.VisaTim = True
 
-                                                Dim mindiff As Integer = BeräknaMinuter(msdatum, MSSlutdatum)
-                                                mindiff = HeladagenKl(msdatum, MSSlutdatum)
                                                 ' Duration is the minute count HeladagenKl returns
                                                 ' for the full start and end moments.
-                                                Person.Duration = mindiff
+                                                Person.Duration = HeladagenKl(msdatum, MSSlutdatum)
                                                 ' CInt rounds halves to the even number. 90 minutes
                                                 ' gives 1.5 and Tid 2, 150 minutes gives 2.5 and Tid
                                                 ' 2, and 30 minutes gives 0.5 and Tid 0, which the
@@ -460,7 +458,6 @@ Module modSynka
         Dim Iteminfo As String
         Dim EWSid As String
         Dim post As Integer
-        Dim tid As Integer
         Dim EPTabell As String = ""
         Dim datum As Date
         Dim boolPostFunnen As Boolean
@@ -523,8 +520,7 @@ Module modSynka
                         ' CnvTimMin of the packed times and parsed again. HeladagenKl turns them
                         ' into minutes, and Tid rounds as in JämförEP_Outlook with a floor of one
                         ' hour.
-                        tid = HeladagenKl(CDate(Person.StartDatum & " " & CnvTimMin(Person.Startkl)), CDate(Person.SlutDatum & " " & CnvTimMin(Person.Slutkl)))
-                        Person.Duration = tid
+                        Person.Duration = HeladagenKl(CDate(Person.StartDatum & " " & CnvTimMin(Person.Startkl)), CDate(Person.SlutDatum & " " & CnvTimMin(Person.Slutkl)))
                         Person.Tid = CInt(Person.Duration / 60)
 
                         If Person.Tid < 1 Then Person.Tid = 1
@@ -542,7 +538,7 @@ Module modSynka
                     ' failed bind throws and ends the loop through the outer catch.
                     Dim rId As String = frmMain.ListMS.Items(RadMS).SubItems(12).Text
                     Dim noteAppointment = Appointment.Bind(exch, New ItemId(rId), New PropertySet(ItemSchema.TextBody))
-                    Person.Anteckning = Trim(DirectCast(noteAppointment, Microsoft.Exchange.WebServices.Data.Appointment).TextBody)
+                    Person.Anteckning = Trim(noteAppointment.TextBody)
 
                     Iteminfo = frmMain.ListMS.Items(RadMS).SubItems(10).Text
                     Iteminfo = Iteminfo.ToLower
@@ -856,7 +852,7 @@ Module modSynka
                             ' 10 table, 11 note, 12 Uppref, 13 Filter, 14 Ledig, 15 Dokref, 16
                             ' Larmkl, 17 Planned, 18 PlanModify. The loop below reads them by
                             ' these indexes.
-                            frmMain.ListEP.Items.Add(New ListViewItem(New String() {"", strStart, strSlut, myReader("Startkl"), myReader("Slutkl"), myReader("Text"), myReader("Deleted"), myReader("EntryID") & "", Format(LastModTime, "yyyy-MM-dd HH:mm:ss"), CStr(myReader("PostID")), gsSynka.TabellID & "", (myReader("Anteckning") & ""), myReader("Uppref"), myReader("Filter"), myReader("Ledig"), (myReader("Dokref") & ""), myReader("Larmkl"), myReader("Planned"), (myReader("PlanModify") & "")}))
+                            frmMain.ListEP.Items.Add(New ListViewItem(New String() {"", strStart, strSlut, myReader("Startkl"), myReader("Slutkl"), myReader("Text"), myReader("Deleted"), myReader("EntryID") & "", Format(LastModTime, "yyyy-MM-dd HH:mm:ss"), myReader("PostID"), gsSynka.TabellID & "", myReader("Anteckning") & "", myReader("Uppref"), myReader("Filter"), myReader("Ledig"), myReader("Dokref") & "", myReader("Larmkl"), myReader("Planned"), myReader("PlanModify") & ""}))
                         End If
                     End If
                 End While
@@ -1012,7 +1008,7 @@ Module modSynka
                                 End If
 
                                 If Len(strEP) = 0 And ir = 0 Then
-                                    frmMain.ListEP.Items.Add(New ListViewItem(New String() {"", strStart, strSlut, myReader("Startkl"), myReader("Slutkl"), myReader("Text"), myReader("Deleted"), strEP, Format(LastModTime, "yyyy-MM-dd HH:mm:ss"), myReader("PostID"), ListaKopplade(rad) & "", myReader("Anteckning") & "", myReader("Uppref"), myReader("Filter"), myReader("Ledig"), (myReader("Dokref") & ""), myReader("Larmkl"), myReader("Planned"), (myReader("PlanModify") & "")}))
+                                    frmMain.ListEP.Items.Add(New ListViewItem(New String() {"", strStart, strSlut, myReader("Startkl"), myReader("Slutkl"), myReader("Text"), myReader("Deleted"), strEP, Format(LastModTime, "yyyy-MM-dd HH:mm:ss"), myReader("PostID"), ListaKopplade(rad) & "", myReader("Anteckning") & "", myReader("Uppref"), myReader("Filter"), myReader("Ledig"), myReader("Dokref") & "", myReader("Larmkl"), myReader("Planned"), myReader("PlanModify") & ""}))
                                 End If
                             End If
                         End While
@@ -1076,7 +1072,7 @@ Module modSynka
             ' The appointment is bound by its EWS item ID with only TextBody requested, so the SQL
             ' note is the plain-text body, trimmed.
             Dim noteAppointment = Appointment.Bind(exch, New ItemId(EWSid), New PropertySet(ItemSchema.TextBody))
-            Person.Anteckning = Trim(DirectCast(noteAppointment, Microsoft.Exchange.WebServices.Data.Appointment).TextBody)
+            Person.Anteckning = Trim(noteAppointment.TextBody)
 
             '  Sätt ledig?
             If HämtaFrånvaroKat(Person.Filter) = 1 Then
