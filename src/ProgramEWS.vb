@@ -31,14 +31,14 @@ Module ProgramEWS
             frmMain.ListMS.Items.Clear()
             frmMain.ListMS.Refresh()
             frmMain.ListMS.BeginUpdate()
-            Dim foldere As CalendarFolder
+            Dim calFolder As CalendarFolder
             'Select Appointments from the mailbox...
             Dim dtStart As Date = CDate(Format(Now, "yyyy-MM-dd"))
             dtStart = DateAdd("m", -1, dtStart)
             Dim dtSlut As Date = DateAdd("m", Settings.SyncDuration + 1, dtStart)
             ' Binds the calendar of the mailbox in gsSynka.ExchangeID. The empty PropertySet loads
             ' no folder properties, because the folder is only needed as a search target.
-            foldere = CalendarFolder.Bind(exch, New FolderId(WellKnownFolderName.Calendar, gsSynka.ExchangeID), New PropertySet())   'Calendar 
+            calFolder = CalendarFolder.Bind(exch, New FolderId(WellKnownFolderName.Calendar, gsSynka.ExchangeID), New PropertySet())   'Calendar 
 
             ' A CalendarView returns each occurrence of a recurring series as its own item. It
             ' returns at most 999 entries, and anything past that in the window is never read.
@@ -46,7 +46,7 @@ Module ProgramEWS
             cview.PropertySet = New PropertySet(ItemSchema.Id, ItemSchema.Subject, AppointmentSchema.Start, AppointmentSchema.End, AppointmentSchema.IsAllDayEvent, AppointmentSchema.Location, AppointmentSchema.IsRecurring, ItemSchema.Categories, AppointmentSchema.LegacyFreeBusyStatus, ItemSchema.Sensitivity, ItemSchema.LastModifiedTime)
             cview.Traversal = ItemTraversal.Shallow
 
-            Dim fiResults As FindItemsResults(Of Appointment) = foldere.FindAppointments(cview)
+            Dim fiResults As FindItemsResults(Of Appointment) = calFolder.FindAppointments(cview)
 
             ' NoItems counts every entry found, including those skipped below. The label set at
             ' the end shows only the rows actually listed.
@@ -245,7 +245,7 @@ Module ProgramEWS
             frmMain.ListMS.Items.Clear()
             frmMain.ListMS.Refresh()
             frmMain.ListMS.BeginUpdate()
-            Dim foldere As CalendarFolder
+            Dim calFolder As CalendarFolder
             'Select Appointments from the mailbox...
             Dim dtStart As Date = Now
             dtStart = DateAdd("m", -1, dtStart)
@@ -253,7 +253,7 @@ Module ProgramEWS
             dtStart = CDate(Format(dtStart, "yyyy-MM-dd"))
             Dim dtSlut As Date = DateAdd("m", Settings.SyncDuration + 1, dtStart)
             dtSlut = DateAdd("d", +1, dtSlut)
-            foldere = CalendarFolder.Bind(exch, New FolderId(WellKnownFolderName.Calendar, gsSynka.ExchangeID), New PropertySet())   'Calendar 
+            calFolder = CalendarFolder.Bind(exch, New FolderId(WellKnownFolderName.Calendar, gsSynka.ExchangeID), New PropertySet())   'Calendar 
 
             Dim view As New ItemView(999)
             ' Start >= dtStart and End <= dtSlut together keep only entries that lie wholly inside
@@ -278,7 +278,7 @@ Module ProgramEWS
 
             Dim fiResults As FindItemsResults(Of Item)
             ' FindItems returns at most 999 items in one page, and later pages are not requested.
-            fiResults = foldere.FindItems(filter, view)
+            fiResults = calFolder.FindItems(filter, view)
             NoItems = fiResults.Items.Count
             For Each item As Item In fiResults
                 ' DirectCast throws if an item is not an Appointment. The exception ends the whole
@@ -767,15 +767,15 @@ Module ProgramEWS
                 ' one or is shorter than two characters. Example: "Call back" followed by two line
                 ' breaks becomes "Call back".
                 If Len(Data) >= 2 Then
-                    Dim jobb As Boolean = False
+                    Dim klar As Boolean = False
                     Do
                         If Data.Substring(Data.Length - 2, 2) = vbCrLf Then
                             Data = Data.Substring(0, Data.Length - 2)
                         Else
-                            jobb = True
+                            klar = True
                         End If
-                        If Data.Length < 2 Then jobb = True
-                    Loop Until jobb
+                        If Data.Length < 2 Then klar = True
+                    Loop Until klar
                 End If
                 ' Exactly one blank line then separates the kept text from the marker. With no
                 ' kept text, the note starts directly with "[Kunddata]".

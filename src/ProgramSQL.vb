@@ -17,9 +17,9 @@ Module ProgramSQL
   ''' </summary>
   Public Sub ReadData()
     Dim sSql, Tabell, Tabell2 As String
-    Dim Datum1 As String
+    Dim TblCommand As String
     Dim CTime As Date
-    Dim StartTid, SluttidTid As String
+    Dim StartTid, SlutTid As String
     Dim Dat1, Dat2 As Date
     Dim Startkl, slutkl As Integer
     Dim EntryID, GID, RdEntryID As String
@@ -59,15 +59,15 @@ Module ProgramSQL
       sSql &= " OR (" & Tabell & ".[Slutdatum] >= '" & Format(DateFrom, "yyyy-MM-dd") & "' AND " & Tabell & ".[Startdatum] < '" & Format(DateFrom, "yyyy-MM-dd") & "'))"
 
       ' Rows with a non-zero Deadline are never read.
-      Datum1 = "SELECT [PostID],[Startdatum],[Slutdatum],[Startkl],[Slutkl],[Larmkl],[Text],[Deleted],[PrelBokad],
+      TblCommand = "SELECT [PostID],[Startdatum],[Slutdatum],[Startkl],[Slutkl],[Larmkl],[Text],[Deleted],[PrelBokad],
                         [EntryID],[Uppref],[Anteckning],[Filter],[Ledig],[Dokref],[Planned],[PlanModify],[LåsDatum],
                         [LastModTime],[CreatedTime] FROM [" & gsSynka.TabellID & "] WHERE " & sSql & " AND [Deadline]=0"
       ' When VisaResultat is True, only rows whose Deleted is 0 or NULL are read. Otherwise
       ' deleted rows come through and get image 0 further down.
-      If VisaResultat = True Then Datum1 &= " AND ([Deleted] = 0 Or [Deleted] Is NULL)"
+      If VisaResultat = True Then TblCommand &= " AND ([Deleted] = 0 Or [Deleted] Is NULL)"
       myCmd = myConn.CreateCommand
       myCmd.Connection = myConn
-      myCmd.CommandText = Datum1
+      myCmd.CommandText = TblCommand
       myReader = myCmd.ExecuteReader
 
       While myReader.Read
@@ -95,8 +95,8 @@ Module ProgramSQL
           DatumUpp1 = Format(Dat1, "yyyy-MM-dd")
         End If
         If (Startkl > 0 Or slutkl > 0) Then
-          SluttidTid = CnvTimMin(slutkl)
-          DatumUpp2 = Format(Dat2, "yyyy-MM-dd " & SluttidTid & ":00")
+          SlutTid = CnvTimMin(slutkl)
+          DatumUpp2 = Format(Dat2, "yyyy-MM-dd " & SlutTid & ":00")
         Else
           DatumUpp2 = Format(Dat2, "yyyy-MM-dd")
         End If
@@ -163,10 +163,10 @@ SkipPost:
           ' A linked row is read when this calendar's id occurs anywhere in Resurser or in
           ' EntryID. Wrapping the id in '%' on both sides makes this a substring match, so an id
           ' that is part of a longer id also matches.
-          Datum1 = "SELECT [PostID],[Startdatum],[Slutdatum],[Startkl],[Slutkl],[Larmkl],[Text],[Deleted],[PrelBokad],
+          TblCommand = "SELECT [PostID],[Startdatum],[Slutdatum],[Startkl],[Slutkl],[Larmkl],[Text],[Deleted],[PrelBokad],
                                   [EntryID],[Uppref],[Anteckning],[Filter],[Ledig],[Dokref],[Planned],[PlanModify],[LåsDatum],
                                   [LastModTime],[CreatedTime],[Resurser] FROM [" & Tabell & "] WHERE (([Resurser] LIKE '%' + @TabellID + '%') OR ([EntryID] LIKE '%' + @TabellID + '%')) AND " & sSql & " AND [Deadline]=0"
-          If VisaResultat = True Then Datum1 &= " AND ([Deleted] = 0 Or [Deleted] Is NULL)"
+          If VisaResultat = True Then TblCommand &= " AND ([Deleted] = 0 Or [Deleted] Is NULL)"
 
           ' The first pass closed its reader but not myConn, so this normally finds the connection
           ' open.
@@ -174,7 +174,7 @@ SkipPost:
           ' Creating a fresh command for each linked table gives an empty Parameters collection,
           ' so @TabellID is added exactly once per query.
           myCmd = myConn.CreateCommand
-          myCmd.CommandText = Datum1
+          myCmd.CommandText = TblCommand
           myCmd.Parameters.AddWithValue("@TabellID", gsSynka.TabellID & "")
 
           myReader = myCmd.ExecuteReader
@@ -216,8 +216,8 @@ SkipPost:
               DatumUpp1 = Format(Dat1, "yyyy-MM-dd")
             End If
             If (Startkl > 0 Or slutkl > 0) Then
-              SluttidTid = CnvTimMin(slutkl)
-              DatumUpp2 = Format(Dat2, "yyyy-MM-dd " & SluttidTid & ":00")
+              SlutTid = CnvTimMin(slutkl)
+              DatumUpp2 = Format(Dat2, "yyyy-MM-dd " & SlutTid & ":00")
             Else
               DatumUpp2 = Format(Dat2, "yyyy-MM-dd")
             End If
@@ -757,7 +757,7 @@ SkipPost1:
   ''' the unfilled slots 0 and 2 to "".
   ''' </summary>
   Public Sub LaddaKategorier()
-    Dim MyCount As Integer
+    Dim Filternr As Integer
     Dim MaxCount As Integer = 0
 
     Try
@@ -768,12 +768,12 @@ SkipPost1:
       myReader = myCmd.ExecuteReader
 
       Do While myReader.Read
-        MyCount = myReader.GetInt16(0)
-        If MyCount > MaxCount Then
-          ReDim Preserve NamnKategori(MyCount)
-          MaxCount = MyCount
+        Filternr = myReader.GetInt16(0)
+        If Filternr > MaxCount Then
+          ReDim Preserve NamnKategori(Filternr)
+          MaxCount = Filternr
         End If
-        NamnKategori(MyCount) = myReader.GetString(1)
+        NamnKategori(Filternr) = myReader.GetString(1)
       Loop
       myReader.Close()
 

@@ -370,7 +370,7 @@ Module Startup
         Try
 
             gStatus = Str(Felkod)
-            Dim strTid As Date = Now
+            Dim SlutTid As Date = Now
             If MemStatus = Nothing Then MemStatus = gStatus
             cntSynkTab = AntalSynkade()
 
@@ -382,14 +382,14 @@ Module Startup
                     LogStart = HämtaStarttid()
                 Case 1 To 5 ' Allt ej OK
                     LogStart = Now
-                    strTid = Now
+                    SlutTid = Now
 
                 Case 6 To 8
                     LogStart = HämtaStarttid()
             End Select
 
             If Not OneUserOnly Then
-                LogAll(LogStart, strTid, cntSynkTab, MemStatus, cntErr, cntAll)
+                LogAll(LogStart, SlutTid, cntSynkTab, MemStatus, cntErr, cntAll)
             End If
 
             If Settings.VisaPrg Then

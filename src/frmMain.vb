@@ -77,21 +77,21 @@ Public Class frmMain
 
         Dim Listindex As Integer
         Dim NewString() As String
-        Dim icnt As Integer
+        Dim PostID As Integer
 
         cnt = 0
 
         ' Subtract one for the placeholder row: combo index 3 reads ListUsers(2).
         Listindex = CboUsers.SelectedIndex - 1
 
-        ' Entries are name;exchange id;count, so "A;B;5" gives User and TabellID "A", ExchangeID
-        ' "B" and icnt 5; the implicit string-to-Integer conversion throws if the third field is
+        ' Entries are name;exchange id;post id, so "A;B;5" gives User and TabellID "A", ExchangeID
+        ' "B" and PostID 5; the implicit string-to-Integer conversion throws if the third field is
         ' not numeric.
         NewString = Split(ListUsers(Listindex), ";")
         gsSynka.User = NewString(0)
         gsSynka.TabellID = NewString(0)
         gsSynka.ExchangeID = NewString(1)
-        icnt = NewString(2)
+        PostID = NewString(2)
 
         ' Namn på kalendern
         gsNamn = gsSynka.TabellID
@@ -308,7 +308,7 @@ Public Class frmMain
 
         Dim Listindex As Integer
         Dim NewString() As String
-        Dim icnt As Integer
+        Dim PostID As Integer
 
         ' Reset counters
         cnt = 0
@@ -321,7 +321,7 @@ Public Class frmMain
         gsSynka.User = NewString(0)
         gsSynka.TabellID = NewString(0)
         gsSynka.ExchangeID = NewString(1)
-        icnt = NewString(2)
+        PostID = NewString(2)
 
         ' Namn på kalendern
         gsNamn = gsSynka.TabellID
@@ -454,24 +454,24 @@ Public Class frmMain
 
                         ' Binds the calendar of the mailbox named by ExchangeID, not the signed-in
                         ' account's own calendar.
-                        Dim folder__1 As Folder = Folder.Bind(exch, New FolderId(WellKnownFolderName.Calendar, New Mailbox(gsSynka.ExchangeID)), folderIds)
+                        Dim calFolder As Folder = Folder.Bind(exch, New FolderId(WellKnownFolderName.Calendar, New Mailbox(gsSynka.ExchangeID)), folderIds)
 
                         Dim bFound As Boolean = False
-                        For j = 0 To folder__1.Permissions.Count - 1
+                        For j = 0 To calFolder.Permissions.Count - 1
 
                             ' With no alias set, UserSynk is sought, otherwise AliasSynk; both
                             ' sides are lower-cased, so the case of the stored address does not
                             ' matter.
                             If Settings.AliasSynk.Length = 0 Then
 
-                                If Settings.UserSynk.ToLower <> LCase(folder__1.Permissions.ToArray(j).UserId.PrimarySmtpAddress) Then Continue For
+                                If Settings.UserSynk.ToLower <> LCase(calFolder.Permissions.ToArray(j).UserId.PrimarySmtpAddress) Then Continue For
 
                                 bFound = True
                                 Exit For
 
                             Else
 
-                                If Settings.AliasSynk.ToLower = LCase(folder__1.Permissions.ToArray(j).UserId.PrimarySmtpAddress) Then
+                                If Settings.AliasSynk.ToLower = LCase(calFolder.Permissions.ToArray(j).UserId.PrimarySmtpAddress) Then
                                     bFound = True
                                     Exit For
                                 End If
@@ -483,7 +483,7 @@ Public Class frmMain
                         ' On a match j is the matched entry; with no match the sync account has
                         ' no permission on the calendar, which is logged as None.
                         If bFound Then
-                            LogUsers(gsSynka.ExchangeID, folder__1.Permissions.ToArray(j).UserId.PrimarySmtpAddress, RetPermission(folder__1.Permissions.ToArray(j).PermissionLevel))
+                            LogUsers(gsSynka.ExchangeID, calFolder.Permissions.ToArray(j).UserId.PrimarySmtpAddress, RetPermission(calFolder.Permissions.ToArray(j).PermissionLevel))
                         Else
                             LogUsers(gsSynka.ExchangeID, "This Calendar is not shared", RetPermission(0))
                         End If
@@ -513,20 +513,20 @@ Public Class frmMain
 
                 ' This branch has no Try, so an error from binding or reading permissions leaves
                 ' the handler.
-                Dim folder__1 As CalendarFolder = CalendarFolder.Bind(exch, New FolderId(WellKnownFolderName.Calendar, New Mailbox(gsSynka.ExchangeID)), folderIds)
+                Dim calFolder As CalendarFolder = CalendarFolder.Bind(exch, New FolderId(WellKnownFolderName.Calendar, New Mailbox(gsSynka.ExchangeID)), folderIds)
 
                 Dim bFound As Boolean = False
-                For j = 0 To folder__1.Permissions.Count - 1
+                For j = 0 To calFolder.Permissions.Count - 1
 
                     ' Same match rule as the all-calendars loop: UserSynk when no alias is set,
                     ' otherwise AliasSynk.
                     If Settings.AliasSynk.Length = 0 Then
-                        If Settings.UserSynk.ToLower <> LCase(folder__1.Permissions.ToArray(j).UserId.PrimarySmtpAddress) Then Continue For
+                        If Settings.UserSynk.ToLower <> LCase(calFolder.Permissions.ToArray(j).UserId.PrimarySmtpAddress) Then Continue For
                         bFound = True
                         Exit For
                     End If
 
-                    If Settings.AliasSynk.ToLower = LCase(folder__1.Permissions.ToArray(j).UserId.PrimarySmtpAddress) Then
+                    If Settings.AliasSynk.ToLower = LCase(calFolder.Permissions.ToArray(j).UserId.PrimarySmtpAddress) Then
                         bFound = True
                         Exit For
                     End If
@@ -538,12 +538,12 @@ Public Class frmMain
                 ' integer index into the tables above.
                 If bFound Then
 
-                    str = "UserID: " + folder__1.Permissions.ToArray(j).UserId.PrimarySmtpAddress + vbNewLine
-                    str = str + "Permission: " + RetPermission(CInt(folder__1.Permissions.ToArray(j).PermissionLevel)) + vbNewLine
-                    str = str + "ReadItems: " + RetMembs(CInt(folder__1.Permissions.ToArray(j).ReadItems)) + vbNewLine
-                    str = str + "EditItems: " + RetScope(CInt(folder__1.Permissions.ToArray(j).EditItems)) + vbNewLine
-                    str = str + "DeleteItems: " + RetScope(CInt(folder__1.Permissions.ToArray(j).DeleteItems)) + vbNewLine
-                    str = str + "CanCreateItems: " & folder__1.Permissions.ToArray(j).CanCreateItems & vbNewLine
+                    str = "UserID: " + calFolder.Permissions.ToArray(j).UserId.PrimarySmtpAddress + vbNewLine
+                    str = str + "Permission: " + RetPermission(CInt(calFolder.Permissions.ToArray(j).PermissionLevel)) + vbNewLine
+                    str = str + "ReadItems: " + RetMembs(CInt(calFolder.Permissions.ToArray(j).ReadItems)) + vbNewLine
+                    str = str + "EditItems: " + RetScope(CInt(calFolder.Permissions.ToArray(j).EditItems)) + vbNewLine
+                    str = str + "DeleteItems: " + RetScope(CInt(calFolder.Permissions.ToArray(j).DeleteItems)) + vbNewLine
+                    str = str + "CanCreateItems: " & calFolder.Permissions.ToArray(j).CanCreateItems & vbNewLine
                     str = str + vbNewLine
 
                 Else

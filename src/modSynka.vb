@@ -21,11 +21,11 @@ Module modSynka
     Public Sub JämförEP_Outlook()
         ' Synka från SyncMaster till Outlook
         Dim RadEP As Integer, RadMS As Integer, CntMS As Integer
-        Dim EPStartdatum, MSStartdatum, MSSlutdatum As Date
+        Dim EPÄndrad, MSÄndrad, MSSlutdatum As Date
         Dim EWSid As String
         Dim intskillnad As Integer
         Dim boolPostFunnen As Boolean
-        Dim EPEntryID As String, MSEntryID As String
+        Dim MSEntryID As String, EPEntryID As String
         Dim EPTabell As String = ""
         Dim EPPostID As Integer
         Dim EPLedig As Boolean
@@ -41,7 +41,7 @@ Module modSynka
 
             For RadEP = 0 To CntEP - 1
                 ' Obs! Endast det primära entryID kommer att kollas
-                MSEntryID = frmMain.ListEP.Items(RadEP).SubItems(7).Text
+                EPEntryID = frmMain.ListEP.Items(RadEP).SubItems(7).Text
                 ' CBool parses the column text, so it must read True, False or a number; any other
                 ' text throws, and the outer catch ends the whole pass with AvbrytSynk set.
                 EPLedig = CBool(frmMain.ListEP.Items(RadEP).SubItems(6).Text)     ' om Ledig tid
@@ -58,14 +58,14 @@ Module modSynka
                 ' the same entry ID is handled in turn, and boolPostFunnen stays True once any of
                 ' them matched.
                 For RadMS = 0 To CntMS - 1
-                    EPEntryID = frmMain.ListMS.Items(RadMS).SubItems(6).Text
+                    MSEntryID = frmMain.ListMS.Items(RadMS).SubItems(6).Text
 
-                    If MSEntryID = EPEntryID Then
+                    If EPEntryID = MSEntryID Then
                         boolPostFunnen = True
 
                         If EPLedig Then
                             ' Ledig tid - posten ska raderas i MS
-                            EWSid = ProgramEWS.ConvertHexEntryIdToEwsId(exch, EPEntryID, gsSynka.ExchangeID)
+                            EWSid = ProgramEWS.ConvertHexEntryIdToEwsId(exch, MSEntryID, gsSynka.ExchangeID)
                             ' The hex entry ID is turned into an EWS item ID for the mailbox in
                             ' gsSynka.ExchangeID; an empty result skips the delete and writes no
                             ' log line.
@@ -85,7 +85,7 @@ Module modSynka
                             ' booking itself stays for the other resources.
                             If intindex1 = -1 And ÄrTabellKopplad(EPTabell) Then
                                 ' Ska lösgöras från gruppbokning
-                                EWSid = ProgramEWS.ConvertHexEntryIdToEwsId(exch, EPEntryID, gsSynka.ExchangeID)
+                                EWSid = ProgramEWS.ConvertHexEntryIdToEwsId(exch, MSEntryID, gsSynka.ExchangeID)
                                 If Len(EWSid) > 0 Then
                                     ProgramEWS.DelAppointment(EWSid, exch)
                                     LogSynk("---", "DEL Deleted in Outlook", EPPostID, "")
@@ -96,20 +96,20 @@ Module modSynka
                                 ' Resurser and Aktiv together with the trimmed entry ID.
                                 HämtaPost(EPTabell, EPPostID)
                                 ' Ta bort resursens entryID ur strängen
-                                Person.EntryID = Replace(Person.EntryID, ";" & gsSynka.TabellID.ToUpper & ":" & MSEntryID & ";", ";")
+                                Person.EntryID = Replace(Person.EntryID, ";" & gsSynka.TabellID.ToUpper & ":" & EPEntryID & ";", ";")
                                 ' Pairs have the form ";TABLE:entryid;". With TabellID RES1 and
-                                ' MSEntryID ABC, ";RES1:ABC;RES2:XY;" becomes ";RES2:XY;". A lone
+                                ' EPEntryID ABC, ";RES1:ABC;RES2:XY;" becomes ";RES2:XY;". A lone
                                 ' ";RES1:ABC;" collapses to ";", which this line turns into an
                                 ' empty string that SparaPost stores as NULL.
                                 If Len(Person.EntryID) = 1 Then Person.EntryID = ""
                                 SparaPost(EPTabell, EPPostID)
 
                             Else
-                                EPStartdatum = CDate(frmMain.ListEP.Items(RadEP).SubItems(8).Text)  ' senaste ändringstid
-                                MSStartdatum = CDate(frmMain.ListMS.Items(RadMS).SubItems(7).Text)  ' senaste ändringstid
+                                EPÄndrad = CDate(frmMain.ListEP.Items(RadEP).SubItems(8).Text)  ' senaste ändringstid
+                                MSÄndrad = CDate(frmMain.ListMS.Items(RadMS).SubItems(7).Text)  ' senaste ändringstid
                                 ' Absolute difference in whole seconds between the EP and Outlook
                                 ' modification stamps; 10:00:00 against 10:00:05 gives 5.
-                                intskillnad = CInt(Math.Abs(DateDiff("s", EPStartdatum, MSStartdatum)))
+                                intskillnad = CInt(Math.Abs(DateDiff("s", EPÄndrad, MSÄndrad)))
 
                                 ' Stamps up to two seconds apart count as the same edit. When they
                                 ' differ by more, CompareAllFields still decides: if no compared
@@ -120,12 +120,12 @@ Module modSynka
                                 End If
 
                                 If intskillnad > 2 Then
-                                    Dim Plandelamodify As Boolean = CBool(frmMain.ListEP.Items(RadEP).SubItems(20).Text)
+                                    Dim LåsDatum As Boolean = CBool(frmMain.ListEP.Items(RadEP).SubItems(20).Text)
                                     ' SQL wins when its stamp is newer, when column 20 is set, or
                                     ' when Settings.OneWay is on; in every other case Outlook
                                     ' wins. Or does not short-circuit, so all three operands are
                                     ' evaluated.
-                                    If EPStartdatum > MSStartdatum Or Plandelamodify Or Settings.OneWay Then
+                                    If EPÄndrad > MSÄndrad Or LåsDatum Or Settings.OneWay Then
                                         ' Synkronisera från SQL till Outlook
                                         InitieraPerson()
 
@@ -156,7 +156,7 @@ Module modSynka
                                         ' note column.
                                         If Settings.DataToNote Then Person.Anteckning = ProgramEWS.SkrivDataToNote()
 
-                                        EWSid = ProgramEWS.ConvertHexEntryIdToEwsId(exch, EPEntryID, gsSynka.ExchangeID)
+                                        EWSid = ProgramEWS.ConvertHexEntryIdToEwsId(exch, MSEntryID, gsSynka.ExchangeID)
 
                                         ' datum is passed to UpdateAppointment and read right
                                         ' after as the time of the Outlook change.
@@ -250,7 +250,7 @@ Module modSynka
                                         Iteminfo = Replace(Iteminfo, ",", "")
                                         Person.Filter = SökFilter(Iteminfo)
 
-                                        EWSid = ProgramEWS.ConvertHexEntryIdToEwsId(exch, EPEntryID, gsSynka.ExchangeID)
+                                        EWSid = ProgramEWS.ConvertHexEntryIdToEwsId(exch, MSEntryID, gsSynka.ExchangeID)
 
                                         ' The value 3 in Outlook column 11 sets Ledig to -1.
                                         ' SynkaTillSQL assigns Ledig again from the filter
@@ -309,7 +309,7 @@ Module modSynka
                                     myCmd.Connection = myConn
 
                                     If ÄrTabellKopplad(EPTabell) Then
-                                        Person.EntryID = Replace(Person.EntryID, ";" & gsSynka.TabellID.ToUpper & ":" & MSEntryID & ";", ";")
+                                        Person.EntryID = Replace(Person.EntryID, ";" & gsSynka.TabellID.ToUpper & ":" & EPEntryID & ";", ";")
                                         If Len(Person.EntryID) = 1 Then Person.EntryID = ""
                                     Else
                                         Person.EntryID = ""
@@ -362,7 +362,7 @@ Module modSynka
                                             Iteminfo = Replace(Iteminfo, ";" & gsSynka.TabellID.ToUpper & ";", ";")
                                             If Len(Iteminfo) = 1 Then Iteminfo = ""
 
-                                            Person.EntryID = Replace(Person.EntryID, ";" & gsSynka.TabellID.ToUpper & ":" & MSEntryID & ";", ";")
+                                            Person.EntryID = Replace(Person.EntryID, ";" & gsSynka.TabellID.ToUpper & ":" & EPEntryID & ";", ";")
                                             If Len(Person.EntryID) = 1 Then Person.EntryID = ""
                                             If Person.EntryID Is Nothing Then Person.EntryID = ""
 
@@ -651,7 +651,7 @@ Module modSynka
         Dim EP_PostInfo, MS_PostInfo As PersonType
         Dim MSStartDate, MSEndDate As Date
         Dim Iteminfo As String
-        Dim intindexFilter As String = ""
+        Dim TabellUpp As String = ""
         Dim intret As Integer
         Dim Anteckning As String
         Dim ändrad As Boolean = False
@@ -701,11 +701,11 @@ Module modSynka
             ' reference 0.
             Iteminfo = Trim(.SubItems(9).Text)
             If Len(Iteminfo) > 0 Then
-                Dim intref As Integer = HämtaUppdragRef(Iteminfo, intindexFilter)
+                Dim intref As Integer = HämtaUppdragRef(Iteminfo, TabellUpp)
                 If intref > 0 Then
                     MS_PostInfo.Uppref = intref
                 Else
-                    intret = SökProjektnamn(Iteminfo, intindexFilter)
+                    intret = SökProjektnamn(Iteminfo, TabellUpp)
                     If intret > 0 Then MS_PostInfo.Uppref = intret
                 End If
             Else
